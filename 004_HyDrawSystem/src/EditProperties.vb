@@ -669,7 +669,7 @@ Partial Public Class Editproperties
     ''' Redraws the whole grid after an edit, so values that depend on the edited one are shown
     ''' fresh.
     ''' </summary>
-    Private Sub PropGrid_PropertyValueChanged(s As Object, e As PropertyValueChangedEventArgs) Handles propgrid.PropertyValueChanged
+    Private Sub PropGrid_PropertyValueChanged(s As Object, e As System.Windows.Forms.PropertyValueChangedEventArgs) Handles propgrid.PropertyValueChanged
         propgrid.Refresh()
     End Sub
 

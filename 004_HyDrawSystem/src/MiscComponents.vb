@@ -285,8 +285,8 @@ Public Class MiscComponents
             attrs(0) = New DescriptionAttribute(rm.GetString("EditMiscComponentProperties"))
             attrs(1) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(UITypeEditor))
             attrs(2) = New TypeConverterAttribute(GetType(MiscComponentConverter))
-            Dim pdo As ConnectionDescriptor
-            pdo = New ConnectionDescriptor(Me.List.Item(i), i, attrs)
+            Dim pdo As MiscComponentDescriptor
+            pdo = New MiscComponentDescriptor(Me.List.Item(i), i, attrs)
             pds.Add(pdo)
         Next
         Return pds

@@ -146,7 +146,7 @@ Friend Class AccessoryDescriptor
     End Function
     Public Overrides Sub SetValue(ByVal component As Object, ByVal value As Object)
         If value IsNot Nothing Then
-            SetValue(component, value)
+            varAccessory = CType(value, Accessory)
         End If
     End Sub
 End Class

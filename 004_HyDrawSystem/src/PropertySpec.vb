@@ -33,6 +33,7 @@ Public Class PropertySpec
         kNumber = 2  'Value Should Be Number
         kCurrency = 3 ' Value should be monitery value
         kBoolean = 4
+        Area = 5 ' Value is an area, a number that parts lists multiply by the quantity
     End Enum
     ''' <summary>
     ''' Defaults to kText and no constructor changes it, so a Boolean property needs Datatype set

@@ -96,7 +96,7 @@ Module PublicModule
             For iTemp = 0 To iTemp2 - 1
                 If IsNumeric(TextToSplit.Substring(iTemp, TextToSplit.Length - iTemp)) Then
                     SecondPart = TextToSplit.Substring(iTemp, TextToSplit.Length - iTemp)
-                    FirstPart = TextToSplit.Substring(0, TextToSplit.Length - iTemp)
+                    FirstPart = TextToSplit.Substring(0, iTemp)
                     Exit For
                 End If
             Next
