@@ -188,11 +188,10 @@ Public Class FShowNetList
         Dim i, j, startrow As Integer
         Dim blnIsHeader As Boolean = True
         Try
-            ' Excel is started late-bound from its registered class ID. If it is not installed the
+            ' Excel is started late-bound from its ProgId. If it is not installed the
             ' creation throws, and the user gets the export-error message without a sheet being
             ' touched.
-            Dim excelGuid As New Guid("00024500-0000-0000-C000-000000000046")
-            ExcelObj = Activator.CreateInstance(Type.GetTypeFromCLSID(excelGuid))
+            ExcelObj = CreateObject("Excel.Application")
         Catch
             MsgBox(resManager.GetString("ErrorOccurredWhileExportingNetListToExcel"), MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, MsgCaption)
             Exit Sub
@@ -451,9 +450,9 @@ Public Class FShowNetList
                 'Save the pressure value in the net
                 Dim strNetName As String = NetListDataGridView.Rows(e.RowIndex).Cells("NetName").Tag.ToString
                 ' The net is found through the Tag, so a pressure entered after a rename still
-                ' reaches the renamed net. The unit is taken from the pressure column's Tag.
+                ' reaches the renamed net. The unit is taken from the pressure cell's Tag.
                 oNetLists(strNetName).NetPressure = NetListDataGridView.Rows(e.RowIndex).Cells("NetPressure").Value
-                oNetLists(strNetName).NetUnit = NetListDataGridView.Columns("NetPressure").Tag
+                oNetLists(strNetName).NetUnit = NetListDataGridView.Rows(e.RowIndex).Cells("NetPressure").Tag
             End If
         End If
 
