@@ -359,16 +359,15 @@ Public Class CLicenseCheck
 
     ''' <summary>
     ''' Variant of ClassInitialize that goes through JobHandle2, so in shared mode the created
-    ''' job lands directly in SharedJobHandle. The guard reads JobHandle, the instance field, so
-    ''' with sharing on a fresh job is created whenever mvarJobHandle is zero, even if a shared
-    ''' job already exists.
+    ''' job lands directly in SharedJobHandle. The guard reads JobHandle2 too, so an existing job
+    ''' of the current mode is reused instead of a new one being created.
     ''' </summary>
     Public Function ClassInitialize2() As Boolean
         Try
             ' Impostare il tipo di licenza che deve essere usata
             Dim net As Boolean
             Log("ClassInitialize2 = " & net)
-            If JobHandle = IntPtr.Zero Then
+            If JobHandle2 = IntPtr.Zero Then
                 Log("ClassInitialize2 JobHandle = IntPtr.Zero")
                 Dim bNetworklType As Boolean = Not oUtility.LockIsStandAlone
 
@@ -918,9 +917,9 @@ Public Class CLicenseCheck
 
     Function DoBorrow(ByVal BorrowDate As Date) As Boolean
 
-        ' Dates before today are rejected with the maximum-period message; today or later
-        ' proceeds.
-        If Not (BorrowDate < Now.Date) Then
+        ' Dates before today, or more than 30 days ahead, are rejected with the maximum-period
+        ' message; anything in between proceeds.
+        If Not (BorrowDate < Now.Date) AndAlso (BorrowDate - Now.Date).Days <= 30 Then
             Dim VersionToBorrow As String = GetAvailableVersionForBorrowing()
             ' When the version to borrow differs from this product's own licence version, the
             ' user must confirm; Cancel aborts before anything is borrowed.

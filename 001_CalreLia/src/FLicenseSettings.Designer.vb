@@ -10,10 +10,10 @@ Partial Class FLicenseSettings
     MyBase.Dispose(disposing)
   End Sub
 
-  Friend WithEvents GroupLine1 As JalnoVikControls.GroupLine
+  Friend WithEvents GroupLine1 As HyDrawControls.GroupLine
   Friend WithEvents Label1 As System.Windows.Forms.Label
   Friend WithEvents BtnBorrowRefresh As System.Windows.Forms.Button
-  Friend WithEvents GroupLine5 As JalnoVikControls.GroupLine
+  Friend WithEvents GroupLine5 As HyDrawControls.GroupLine
   Friend WithEvents TxtProductVersion As System.Windows.Forms.TextBox
   Friend WithEvents LblProductVersion As System.Windows.Forms.Label
   Friend WithEvents TxtProductName As System.Windows.Forms.TextBox
@@ -69,8 +69,8 @@ Partial Class FLicenseSettings
   Friend WithEvents Button5 As System.Windows.Forms.Button
   Friend WithEvents TabPage3 As System.Windows.Forms.TabPage
   Friend WithEvents DateTimePickerBorrow As System.Windows.Forms.DateTimePicker
-  Friend WithEvents GLReturn As JalnoVikControls.GroupLine
-  Friend WithEvents GLAvalbleProdLicense As JalnoVikControls.GroupLine
+  Friend WithEvents GLReturn As HyDrawControls.GroupLine
+  Friend WithEvents GLAvalbleProdLicense As HyDrawControls.GroupLine
   Friend WithEvents DGVBorrowedLicense As System.Windows.Forms.DataGridView
   Friend WithEvents DGVAvailableLicense As System.Windows.Forms.DataGridView
   Friend WithEvents Label5 As System.Windows.Forms.Label
@@ -104,10 +104,10 @@ Partial Class FLicenseSettings
     Me.ImageList1 = New System.Windows.Forms.ImageList(Me.components)
     Me.TabLicenseOption = New System.Windows.Forms.TabControl()
     Me.TabPageLicenseSettings = New System.Windows.Forms.TabPage()
-    Me.GroupLine1 = New JalnoVikControls.GroupLine()
+    Me.GroupLine1 = New HyDrawControls.GroupLine()
     Me.PictureBox1 = New System.Windows.Forms.PictureBox()
     Me.TabPageLicenseStorage = New System.Windows.Forms.TabPage()
-    Me.GroupLine5 = New JalnoVikControls.GroupLine()
+    Me.GroupLine5 = New HyDrawControls.GroupLine()
     Me.TxtLicenseKey = New System.Windows.Forms.TextBox()
     Me.LblLicenseLey = New System.Windows.Forms.Label()
     Me.TxtExpireDate = New System.Windows.Forms.TextBox()
@@ -126,8 +126,8 @@ Partial Class FLicenseSettings
     Me.BtnBorrowRefresh = New System.Windows.Forms.Button()
     Me.Label1 = New System.Windows.Forms.Label()
     Me.DateTimePickerBorrow = New System.Windows.Forms.DateTimePicker()
-    Me.GLReturn = New JalnoVikControls.GroupLine()
-    Me.GLAvalbleProdLicense = New JalnoVikControls.GroupLine()
+    Me.GLReturn = New HyDrawControls.GroupLine()
+    Me.GLAvalbleProdLicense = New HyDrawControls.GroupLine()
     Me.DGVBorrowedLicense = New System.Windows.Forms.DataGridView()
     Me.ColBorrowProduct = New System.Windows.Forms.DataGridViewTextBoxColumn()
     Me.ColLicense = New System.Windows.Forms.DataGridViewTextBoxColumn()

@@ -274,7 +274,6 @@ Public Class FLicenseSettings
         Else
           TxtLineType.Text = ValueArray(0)
         End If
-        TxtLineType.Text = ValueArray(0)
         TxtLicenseStatus.Text = ValueArray(1)
         TxtProductName.Text = MLicenseCheck.GetProductDisplayName(ValueArray(2).ToString)
         TxtProductVersion.Text = ValueArray(3)
@@ -560,6 +559,6 @@ Public Class FLicenseSettings
   End Function
 
   Private Sub FLicenseSettings_Shown(sender As Object, e As EventArgs) Handles Me.Shown
-    LorreZa_Utility.CUtility.GetFormLocationAsPerScreen(Me)
+    HyDrawCAD2020_Utility.CUtility.GetFormLocationAsPerScreen(Me)
   End Sub
 End Class

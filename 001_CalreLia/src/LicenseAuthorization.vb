@@ -1,7 +1,6 @@
 Imports CalreLia.FlexNet
 Imports VestLocalization
 Imports HyDrawCAD2020_Utility
-Imports CalreLia.FlextNet
 Imports System.IO
 Imports CalreLia.MLicenseCheck
 Imports System.Text
@@ -417,7 +416,7 @@ Public Class LicenseAuthorization
                     ActivationUtilityInst.LocalActivate()
                     mLicenseType = LicenseType.Trial
                     status = LicenseStatus.Valid
-                Catch ex As FlextNet.ActivateTrialLicException
+                Catch ex As FlexNet.ActivateTrialLicException
                     mLicenseType = LicenseType.Trial
                     status = LicenseStatus.Expired
                 End Try
