@@ -405,7 +405,9 @@ Public Class HyDrawGenData
                 If tmpFromUnitCatInternalName = "Temperature" Then
                     Dim FormUnitInternalName As String = GetUnitInternalName(FromPropId)
                     Dim ToUnitInternalName As String = GetUnitInternalName(ToPropID)
-                    If FormUnitInternalName = "degreecelsius" Then
+                    If FormUnitInternalName = ToUnitInternalName Then
+                        ConvertedValue = Math.Round(CDbl(oValue), precision)
+                    ElseIf FormUnitInternalName = "degreecelsius" Then
                         If ToUnitInternalName = "degreefahrenheit" Then
                             ' Example: 100 degreecelsius gives 100 * 1.8 + 32 = 212
                             ' degreefahrenheit.
@@ -501,11 +503,13 @@ Public Class HyDrawGenData
     ''' the database unit.
     ''' </summary>
     Public Function GetConvertedValueToDBUnit(ByVal oValue As String, ByVal PropInternalName As String, ByVal UnitCategoryID As Integer) As String
-        If Not oValue = "" Or Not oValue.ToString = "0" Then
+        If Not oValue = "" Then
             Dim tmpFromDBUnitID As Integer = GetDefaultUnitID(UnitCategoryID)
             Dim tmpToUnitID As Integer = GetUnitIDByInternalName(PropInternalName)
             If tmpToUnitID <> tmpFromDBUnitID Then
                 Return GetConvertedValue(oValue, tmpToUnitID, tmpFromDBUnitID)
+            Else
+                Return oValue
             End If
         End If
 
@@ -988,7 +992,7 @@ Public Class HyDrawGenData
             ' The stored column value is converted implicitly to EnumUnitType; any value other
             ' than Imperial selects the metric unit.
             Dim CurrentUnitType As HyDrawSystem.Utilities.EnumUnitType = dtUnits.Rows(0)("CurrentUnitType")
-            If CurrentUnitType = HyDrawSystem.Utilities.EnumUnitType.Imperial Then
+            If CurrentUnitType = HyDrawSystem.Utilities.EnumUnitType.kImperial Then
                 Return dtUnits.Rows(0)("UnitIDImperial")
             Else
                 Return dtUnits.Rows(0)("UnitIDMetric")
