@@ -837,11 +837,9 @@ Public Class LicenseAuthorization
         Close()
     End Sub
     ''' <summary>
-    ''' Like CommandCloseSerialNo, this overrides the designer's Cancel with OK, so a caller sees
-    ''' the finish page as a completed run.
+    ''' The finish page after a request was made grants nothing, so the designer's Cancel stays.
     ''' </summary>
     Private Sub CommandClosePayNow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandClosePayNow.Click
-        DialogResult = Windows.Forms.DialogResult.OK
         Close()
     End Sub
 
