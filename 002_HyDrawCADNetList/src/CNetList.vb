@@ -77,14 +77,14 @@ Partial Public Class CNetList
     ''' Visited set for ScanConnector, keyed by the line's handle value, so each connection line is
     ''' put into exactly one net.
     ''' </summary>
-    Dim oProcessedConn As Collection
+    Dim oProcessedConn As New Collection
 
     ''' <summary>
     ''' Entities carrying HyDrawTerminator xdata. They are collected on first need by
     ''' IsSymbolPortConnected and then kept for the life of this object.
     ''' </summary>
     Dim TerminatorsID As ObjectIdCollection
-    Dim oResManager As ResManager
+    Dim oResManager As New ResManager
 
 #Region "NetList()"
 
@@ -1464,7 +1464,7 @@ continueOnNextNode_:
         Dim tpv As TypedValue
         For Each tpv In myResBuffer
             Try
-                If tpv.TypeCode = DxfCode.BinaryChunk Then
+                If tpv.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                     thesebytes = CType(tpv.Value, Byte())
 
                     If (StartingIndex = 1) Then

@@ -362,7 +362,7 @@ Partial Public Class Columns
     End Property
 
     Public Function GetWidthinCurrentUnit(ByVal CurrentUnit As HyDrawCAD2020_Utility.Settings.EnumUnitType) As Double
-        If CurrentUnit = HyDrawCAD2020_Utility.Settings.EnumUnitType.Inch Then
+        If CurrentUnit = HyDrawCAD2020_Utility.Settings.EnumUnitType.Imperial Then
             If mvrcolWidthIN > 0 Then Return mvrcolWidthIN
             If mvrcolWidthMM > 0 Then Return Math.Round(mvrcolWidthMM / 25.4, 2)
             Return 1.5
@@ -374,7 +374,7 @@ Partial Public Class Columns
     End Function
 
     Public Function SetWidthInCurrentUnit(ByVal CurrentUnit As HyDrawCAD2020_Utility.Settings.EnumUnitType, ByVal Value As Double) As Double
-        If CurrentUnit = HyDrawCAD2020_Utility.Settings.EnumUnitType.Inch Then
+        If CurrentUnit = HyDrawCAD2020_Utility.Settings.EnumUnitType.Imperial Then
             mvrcolWidthIN = Value
         Else
             Try
