@@ -15,15 +15,30 @@ Public Module Program
     Private ReadOnly mLines As New BlockingCollection(Of String)()
     Private mUi As Control
 
-    ''' <summary>The next line of standard input, or Nothing at its end.</summary>
+    Private mPrompts As Integer
+
+    ''' <summary>The next line of standard input for a prompt, or Nothing at its end.</summary>
     Private Function ReadLine() As String
         Dim line As String = Nothing
+        Interlocked.Increment(mPrompts)
         Try
             line = mLines.Take()
         Catch ex As InvalidOperationException
             Return Nothing
+        Finally
+            Interlocked.Decrement(mPrompts)
         End Try
         Return line
+    End Function
+
+    ''' <summary>The next command line; a prompt that waits (a dialog's, between commands) goes first.</summary>
+    Private Function ReadCommand() As String
+        Dim line As String = Nothing
+        Do
+            If Volatile.Read(mPrompts) = 0 AndAlso mLines.TryTake(line, 0) Then Return line
+            If mLines.IsCompleted Then Return Nothing
+            Thread.Sleep(20)
+        Loop
     End Function
 
     <STAThread>
@@ -105,7 +120,7 @@ Public Module Program
             run(Sub() going = Host.RunSent())
             If Not going Then Exit While
             Console.Write("Command: ")
-            Dim line As String = ReadLine()
+            Dim line As String = ReadCommand()
             If line Is Nothing Then
                 Console.WriteLine("QUIT")
                 line = "QUIT"
