@@ -525,8 +525,11 @@ Partial Public Class Editproperties
 
         ' Adding control to detect clicking on item's value portion, e.g.
         ' When a dropdown button is to be exposed.
-        AddHandler Me.propgrid.Controls(2).Controls(1).KeyDown,
+        ' Mono's PropertyGrid has no such child; there the value editor gets no extra handler.
+        If Me.propgrid.Controls.Count > 2 AndAlso Me.propgrid.Controls(2).Controls.Count > 1 Then
+            AddHandler Me.propgrid.Controls(2).Controls(1).KeyDown,
                 AddressOf OnChildControlKeyDown
+        End If
     End Sub
     ''' <summary>
     ''' Recomputes the control height on each click, because a click may have expanded or collapsed
@@ -748,6 +751,7 @@ Partial Public Class Editproperties
         Try
             Dim m As Reflection.MethodInfo = t.GetMethod(strMethod, eFlags)
             If m Is Nothing Then
+                Return Nothing
             End If
             Dim objRet As Object = m.Invoke(objInstance, aobjParams)
             Return objRet

@@ -128,7 +128,7 @@ Partial Public Class HyDrawObjectsManager
                 Dim levelValues As New Microsoft.VisualBasic.Collection
                 Dim prefix As String = String.Empty
 
-                If HydrawSettings.NamingStyle = Settings.EnumNamingStyle.ISO Then
+                If HydrawSettings.NamingStyle = Settings.EnumNamingStyle.ISONamingStyle Then
                     prefix = HyDrawCAD2020_Utility.CUtility.GetISOPrefix(ActiveDWGDocument)
                 End If
 
@@ -153,6 +153,14 @@ Partial Public Class HyDrawObjectsManager
 
             End If
             ActiveSystemUpdated = False
+        End If
+        ' A cancelled slow command gets its database handlers back, as CommandEndedHandler does.
+        If e.GlobalCommandName <> String.Empty AndAlso CommandsToExcludeForSlowness.Contains(e.GlobalCommandName.ToUpper) Then
+            AddHandler ActiveDWGDocument.Database.ObjectAppended, New ObjectEventHandler(AddressOf OnObjectAppended)
+            AddHandler ActiveDWGDocument.Database.ObjectModified, New ObjectEventHandler(AddressOf ObjectModifiedHandler)
+            AddHandler ActiveDWGDocument.Database.ObjectErased, New ObjectErasedEventHandler(AddressOf ObjectErasedHandler)
+            AddHandler ActiveDWGDocument.Database.ObjectReappended, New ObjectEventHandler(AddressOf OnObjectAppended)
+            AddHandler ActiveDWGDocument.Database.ObjectUnappended, New ObjectEventHandler(AddressOf OnObjectUnappended)
         End If
     End Sub
     Private Sub CommandWillStartHandler(ByVal sender As Object, ByVal e As Autodesk.AutoCAD.ApplicationServices.CommandEventArgs)
@@ -255,7 +263,7 @@ Partial Public Class HyDrawObjectsManager
                 Dim levelValues As New Microsoft.VisualBasic.Collection
                 Dim prefix As String = String.Empty
 
-                If HydrawSettings.NamingStyle = Settings.EnumNamingStyle.ISO Then
+                If HydrawSettings.NamingStyle = Settings.EnumNamingStyle.ISONamingStyle Then
                     prefix = HyDrawCAD2020_Utility.CUtility.GetISOPrefix(ActiveDWGDocument)
                 End If
                 SymProperty = New SymbolProperty(ActiveDWGDocument)

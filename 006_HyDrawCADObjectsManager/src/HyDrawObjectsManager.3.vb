@@ -243,8 +243,8 @@ Partial Public Class HyDrawObjectsManager
             End If
 
             ' The same text-mirroring condition as for block references applies to these display
-            ' texts.
-            If oMiirrorText = True Or IsChildSymbol Then
+            ' texts; a polyline that is neither an envelope nor a connector has none.
+            If (oMiirrorText = True Or IsChildSymbol) And handlecol IsNot Nothing Then
 
                 For Each strHandle As String In handlecol
                     Dim dbtextid As ObjectId = ObjectId.Null

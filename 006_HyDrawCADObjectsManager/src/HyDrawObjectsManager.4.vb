@@ -24,7 +24,7 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
         ' MIRRTEXT is read once here and passed to every MirrorSingleSymbol call. CBool turns its
         ' 0/1 value into False/True, so every entity in this run is mirrored under the same text
         ' rule.
-        Dim blnMirrorTextFlag = CBool(Application.GetSystemVariable("MIRRTEXT"))
+        Dim blnMirrorTextFlag = CBool(Core.Application.GetSystemVariable("MIRRTEXT"))
 
         ' A single transaction covers the whole selection. The entities opened here stay open for
         ' the helpers below, which upgrade and downgrade them in place. Nothing is written until

@@ -90,7 +90,7 @@ Partial Public Class HyDrawObjectsManager
                                     ' Connector symbols go into Connections only. They are
                                     ' never passed to UpdateforObjectManager, so their data
                                     ' never reaches the parts list.
-                                    Dim Component As New Connection
+                                    Dim Component As New HyDrawSystem.Connection
                                     ConnectionProperty.ReadData(Entity, Component)
                                     If Not Component Is Nothing Then
                                         ActiveHydrawSystem.Connections.Add(Component)
@@ -106,7 +106,7 @@ Partial Public Class HyDrawObjectsManager
                                 End If
                             End If
                         ElseIf ConnectionProperty.IsValidConnectionLine(Entity) Then
-                            Dim Component As New Connection
+                            Dim Component As New HyDrawSystem.Connection
                             ConnectionProperty.ReadData(Entity, Component)
                             If Not Component Is Nothing Then
                                 ActiveHydrawSystem.Connections.Add(Component)

@@ -20,7 +20,7 @@ Partial Public Class HyDrawObjectsManager
         ' The filter matches any entity carrying extended data under the parts-list application
         ' name, so SelectAll returns the parts-list tables of the whole drawing in one pass.
         Dim oFilterlist(0) As TypedValue
-        oFilterlist.SetValue(New TypedValue(DxfCode.ExtendedDataAppName, "VESTHyDrawPartsList"), 0)
+        oFilterlist.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawPartsList"), 0)
         Dim oFilter As New SelectionFilter(oFilterlist)
         Dim mPsr As PromptSelectionResult = ActiveDWGDocument.Editor.SelectAll(oFilter)
         Dim mSCollection As SelectionSet
@@ -305,7 +305,7 @@ Partial Public Class HyDrawObjectsManager
                                 'Write XData to PartList Table Object
                                 RegisterXDataApp(ActiveDWGDocument, mTrans, "VESTHyDrawPartsList")
                                 Dim oBuffer As New ResultBuffer
-                                oBuffer.Add(New TypedValue(DxfCode.ExtendedDataAppName, "VESTHyDrawPartsList"))
+                                oBuffer.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawPartsList"))
                                 oBuffer.Add(New TypedValue(DxfCode.ExtendedDataReal, False))
                                 ' Assigning XData replaces the table's existing entries for this
                                 ' application with just the name and one real value.

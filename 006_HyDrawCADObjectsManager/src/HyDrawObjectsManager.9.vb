@@ -175,7 +175,7 @@ Partial Public Class HyDrawObjectsManager
         Dim sPrefix As String = String.Empty
         ' The ISO prefix can later be replaced by the component code when GroupByComponentCode
         ' is on, and that replaced prefix also reaches the accessory numbering.
-        If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISOCode Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
+        If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISONamingStyle Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
 
         ' One counter serves both the component call and the accessory call for the same
         ' symbol.
@@ -351,7 +351,7 @@ Partial Public Class HyDrawObjectsManager
         If SymbolID.IsNull Or HydrwComp Is Nothing Then Exit Sub
         Dim DREGsetting As Settings = CUtility.ReadData(ActiveDWGDocument)
         Dim sPrefix As String = String.Empty
-        If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISOCode Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
+        If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISONamingStyle Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
 
         Dim oTransaction As Transaction
         oTransaction = ActiveDWGDocument.Database.TransactionManager.StartTransaction()
@@ -423,7 +423,7 @@ Partial Public Class HyDrawObjectsManager
         End If
         If IncludinPartList Then
             Dim sPrefix As String = String.Empty
-            If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISOCode Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
+            If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISONamingStyle Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
             ' No transaction is opened on this path, and any exception is swallowed silently.
             Try
                 Dim ItemIDNumber As Integer

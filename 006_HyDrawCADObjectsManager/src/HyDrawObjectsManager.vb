@@ -119,13 +119,13 @@ Partial Public Class HyDrawObjectsManager
 
         ' MdiActiveDocument is Nothing when no drawing is open at load. In that case only the
         ' document-manager events are hooked here.
-        If Not Application.DocumentManager.MdiActiveDocument Is Nothing Then
-            ActiveDWGDocument = Application.DocumentManager.MdiActiveDocument
+        If Not Core.Application.DocumentManager.MdiActiveDocument Is Nothing Then
+            ActiveDWGDocument = Core.Application.DocumentManager.MdiActiveDocument
         End If
-        AddHandler Application.DocumentManager.DocumentBecameCurrent, AddressOf oDocsManager_BecameCurrent
-        AddHandler Application.DocumentManager.DocumentToBeDestroyed, AddressOf oDocsManager_DocumentToBeDestroyed
-        AddHandler Application.DocumentManager.DocumentCreated, AddressOf oDocsManager_DocumentCreated
-        AddHandler Application.DocumentManager.DocumentToBeDeactivated, AddressOf oDocsManager_DocumentToBeDeactivated
+        AddHandler Core.Application.DocumentManager.DocumentBecameCurrent, AddressOf oDocsManager_BecameCurrent
+        AddHandler Core.Application.DocumentManager.DocumentToBeDestroyed, AddressOf oDocsManager_DocumentToBeDestroyed
+        AddHandler Core.Application.DocumentManager.DocumentCreated, AddressOf oDocsManager_DocumentCreated
+        AddHandler Core.Application.DocumentManager.DocumentToBeDeactivated, AddressOf oDocsManager_DocumentToBeDeactivated
         ' The dictionary must exist before the ContainsKey check below, which reads it.
         HyDSystemCol = New Dictionary(Of System.IntPtr, HyDSystem)
         ModifiedObjects = New ObjectIdCollection
@@ -153,9 +153,9 @@ Partial Public Class HyDrawObjectsManager
     ''' Initialize attached.
     ''' </summary>
     Public Sub Terminate() Implements IExtensionApplication.Terminate
-        RemoveHandler Application.DocumentManager.DocumentBecameCurrent, AddressOf oDocsManager_BecameCurrent
-        RemoveHandler Application.DocumentManager.DocumentToBeDestroyed, AddressOf oDocsManager_DocumentToBeDestroyed
-        RemoveHandler Application.DocumentManager.DocumentCreated, AddressOf oDocsManager_DocumentCreated
+        RemoveHandler Core.Application.DocumentManager.DocumentBecameCurrent, AddressOf oDocsManager_BecameCurrent
+        RemoveHandler Core.Application.DocumentManager.DocumentToBeDestroyed, AddressOf oDocsManager_DocumentToBeDestroyed
+        RemoveHandler Core.Application.DocumentManager.DocumentCreated, AddressOf oDocsManager_DocumentCreated
 
         If Not ActiveDWGDocument Is Nothing Then
             RemoveHandler ActiveDWGDocument.CommandEnded, AddressOf CommandEndedHandler
@@ -322,7 +322,7 @@ Partial Public Class HyDrawObjectsManager
     Private Shared Sub AddConnection(ByRef HydrawSystem As HyDSystem, ByVal oEntity As Entity, ByVal ConnectionPorp As ConnectionProperties)
         Dim oObj As Object
 
-        Dim iConnection As New Connection
+        Dim iConnection As New HyDrawSystem.Connection
         ConnectionPorp.ReadData(CType(oEntity, Polyline), iConnection)
         oObj = iConnection
 

@@ -989,7 +989,11 @@ Namespace Autodesk.AutoCAD.Geometry
             xFactor = System.Math.Sqrt(xa.X * xa.X + xa.Y * xa.Y)
             yFactor = System.Math.Sqrt(ya.X * ya.X + ya.Y * ya.Y)
             zFactor = za.Length
-            If xa.X * ya.Y - xa.Y * ya.X < 0 Then yFactor = -yFactor
+            If xa.X * ya.Y - xa.Y * ya.X < 0 Then
+                ' A mirrored insertion is kept as the host keeps it: a negative X factor.
+                xFactor = -xFactor
+                rotation = NormalizeAngle(System.Math.Atan2(-xa.Y, -xa.X))
+            End If
         End Sub
     End Module
 
