@@ -191,6 +191,10 @@ Class CPortSizeList
         ReDim mvarPressureMaxFlowGPM(mvarCount)
         ReDim mvarReturnMaxFlowGPM(mvarCount)
         ReDim mvarCavityFootprintName(mvarCount)
+        ReDim mvarMounting(mvarCount)
+        ReDim mvarNominalID(mvarCount)
+        ReDim mvarWithOring(mvarCount)
+        ReDim mvarWithThroughBoltHoles(mvarCount)
     End Sub
     Public Sub New()
         MyBase.New()
@@ -210,7 +214,7 @@ Class CPortSizeList
                 If CDbl(mvarPressureMaxFlowGPM(j)) > CDbl(mvarPressureMaxFlowGPM(k)) Then
                     Dim vTemp As String = String.Empty
                     Dim nTemp As Integer = 0
-                    ' Exchanges rows j and k in the ID array and in the string arrays below, one
+                    ' Exchanges rows j and k in every column array below, one
                     ' field at a time, through the temporaries.
                     nTemp = mvarID(j)
                     mvarID(j) = mvarID(k)
@@ -222,6 +226,10 @@ Class CPortSizeList
                     vTemp = CStr(mvarPressureMaxFlowGPM(j)) : mvarPressureMaxFlowGPM(j) = mvarPressureMaxFlowGPM(k) : mvarPressureMaxFlowGPM(k) = vTemp
                     vTemp = CStr(mvarReturnMaxFlowGPM(j)) : mvarReturnMaxFlowGPM(j) = mvarReturnMaxFlowGPM(k) : mvarReturnMaxFlowGPM(k) = vTemp
                     vTemp = mvarCavityFootprintName(j) : mvarCavityFootprintName(j) = mvarCavityFootprintName(k) : mvarCavityFootprintName(k) = vTemp
+                    vTemp = mvarMounting(j) : mvarMounting(j) = mvarMounting(k) : mvarMounting(k) = vTemp
+                    vTemp = mvarNominalID(j) : mvarNominalID(j) = mvarNominalID(k) : mvarNominalID(k) = vTemp
+                    Dim bTemp As Boolean = mvarWithOring(j) : mvarWithOring(j) = mvarWithOring(k) : mvarWithOring(k) = bTemp
+                    bTemp = mvarWithThroughBoltHoles(j) : mvarWithThroughBoltHoles(j) = mvarWithThroughBoltHoles(k) : mvarWithThroughBoltHoles(k) = bTemp
                 End If
             Next
         Next

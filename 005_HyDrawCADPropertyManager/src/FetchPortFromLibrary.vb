@@ -22,7 +22,7 @@ Public Class FetchPortFromLibrary
     Private OpropGrid As Object
     Private oDocument As Document
     Private mvrEntity As Entity
-    Private CurntUnitType As HyDrawSystem.Utilities.EnumUnitType = HyDrawSystem.Utilities.EnumUnitType.USCSInchPound
+    Private CurntUnitType As HyDrawSystem.Utilities.EnumUnitType = HyDrawSystem.Utilities.EnumUnitType.kImperial
     ''' <summary>
     ''' Shared across all instances. SetResourceManager must run before either constructor, because
     ''' both call resManager while building the form.
@@ -64,6 +64,7 @@ Public Class FetchPortFromLibrary
         ' The title from the resource file is replaced here, so the dialog caption always comes
         ' from the "ConfigureExternalPort" string.
         Me.Text = resManager.GetString("ConfigureExternalPort")
+        IsIntialize = True
     End Sub
 
     ''' <summary>
@@ -94,8 +95,7 @@ Public Class FetchPortFromLibrary
         resManager.UpdateFromResourceFile(Me.Controls, tempText)
         Me.Text = tempText
         Me.Text = resManager.GetString("ConfigureExternalPort")
-        ' Only this constructor sets IsIntialize. Until it is True, PortDataRefresh returns at
-        ' once, so the size list and description are filled only in the property-grid variant.
+        ' Until IsIntialize is True, PortDataRefresh returns at once.
         IsIntialize = True
         ' Add any initialization after the InitializeComponent() call.
 
@@ -150,7 +150,7 @@ Public Class FetchPortFromLibrary
 
         ' Picks the imperial or metric primary unit for each category, based on the unit type
         ' given to the constructor.
-        If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.USCSInchPound Then
+        If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.kImperial Then
             StrPressureUnit = oUnits.Categories.UnitByInternalName("Pressure").PrimaryUnitImperial
             StrFlowUnit = oUnits.Categories.UnitByInternalName("Flow").PrimaryUnitImperial
         Else
@@ -344,9 +344,9 @@ Public Class FetchPortFromLibrary
             If StrFlow <> String.Empty Then
                 ' Gets the 1-based list position for the given flow on the chosen line kind. An
                 ' empty flow is looked up as "0".
-                I1 = oPortSizeList.Item(LBPressurelinePort, StrFlow)
+                I1 = oPortSizeList(LBPressurelinePort, StrFlow)
             Else
-                I1 = oPortSizeList.Item(LBPressurelinePort, "0")
+                I1 = oPortSizeList(LBPressurelinePort, "0")
             End If
 
             oPortSizeList.Index = I1
@@ -394,7 +394,7 @@ Public Class FetchPortFromLibrary
             Dim dataUnitCategoryID1 As Integer = DataObject.GetPropertyUnitCategoryID(Prop1)
             Dim primaryValueUnit1 As String
 
-            If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.USCSInchPound Then primaryValueUnit1 = oUnits.Categories.UnitCategory(dataUnitCategoryID1).PrimaryUnitImperial Else primaryValueUnit1 = oUnits.Categories.UnitCategory(dataUnitCategoryID1).PrimaryUnitMetric
+            If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.kImperial Then primaryValueUnit1 = oUnits.Categories.UnitCategory(dataUnitCategoryID1).PrimaryUnitImperial Else primaryValueUnit1 = oUnits.Categories.UnitCategory(dataUnitCategoryID1).PrimaryUnitMetric
             Ovalue1UnitID = oDataMan.GetUnitIDByInternalName(primaryValueUnit1)
             Dim Ivalue1UnitID1 As Integer
             Ivalue1UnitID1 = oDataMan.GetUnitID(LvrValueUnitID1)
@@ -410,7 +410,7 @@ Public Class FetchPortFromLibrary
             Dim dataUnitCategoryID2 As Integer = DataObject.GetPropertyUnitCategoryID(Prop2)
             Dim primaryValueUnit2 As String
 
-            If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.USCSInchPound Then primaryValueUnit2 = oUnits.Categories.UnitCategory(dataUnitCategoryID2).PrimaryUnitImperial Else primaryValueUnit2 = oUnits.Categories.UnitCategory(dataUnitCategoryID2).PrimaryUnitMetric
+            If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.kImperial Then primaryValueUnit2 = oUnits.Categories.UnitCategory(dataUnitCategoryID2).PrimaryUnitImperial Else primaryValueUnit2 = oUnits.Categories.UnitCategory(dataUnitCategoryID2).PrimaryUnitMetric
             Ovalue2UnitID = oDataMan.GetUnitIDByInternalName(primaryValueUnit2)
             Dim Ivalue1UnitID1 As Integer
             Ivalue1UnitID1 = oDataMan.GetUnitID(LvrValueUnitID2)
@@ -425,7 +425,7 @@ Public Class FetchPortFromLibrary
             Dim dataUnitCategoryID3 As Integer = DataObject.GetPropertyUnitCategoryID(Prop3)
             Dim primaryValueUnit3 As String
 
-            If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.USCSInchPound Then primaryValueUnit3 = oUnits.Categories.UnitCategory(dataUnitCategoryID3).PrimaryUnitImperial Else primaryValueUnit3 = oUnits.Categories.UnitCategory(dataUnitCategoryID3).PrimaryUnitMetric
+            If CurntUnitType = HyDrawSystem.Utilities.EnumUnitType.kImperial Then primaryValueUnit3 = oUnits.Categories.UnitCategory(dataUnitCategoryID3).PrimaryUnitImperial Else primaryValueUnit3 = oUnits.Categories.UnitCategory(dataUnitCategoryID3).PrimaryUnitMetric
             Ovalue3UnitID = oDataMan.GetUnitIDByInternalName(primaryValueUnit3)
             Dim Ivalue1UnitID1 As Integer
             Ivalue1UnitID1 = oDataMan.GetUnitID(LvrValueUnitID3)

@@ -2,13 +2,13 @@ Imports System.ServiceModel
 Imports System.Net
 Imports System.Windows.Forms
 
-Public Class ERPInterfaceService
+Partial Public Class ERPInterfaceService
 
     Private Const userName As String = "<service-user-name>"
     Private Const passWord As String = "<service-password>"
     Private Const MsgCaption As String = "CydeVik.com ERP Service"
     Dim oResManager As New VestLocalization.ResManager
-    Private client As HyDrawERPInterfaceWebService.HyDrawERPInterfaceWebServiceClient
+    Private client As JalnoVikERPInterfaceWebService.JalnoVikERPInterfaceWebServiceClient
 
     ''' <summary>
     ''' Runs ProxyChecking before every connection, so the process-wide default proxy is settled
@@ -75,7 +75,7 @@ Public Class ERPInterfaceService
 
             ' This call has no Try, so its exceptions go to the caller and CloseClient below is
             ' not reached.
-            Dim proplistinDB As HyDrawERPInterfaceWebService.HyDrawERPInterfaceWebServiceERPProperty() = client.GetPropertiesList()
+            Dim proplistinDB As JalnoVikERPInterfaceWebService.JalnoVikERPInterfaceWebServiceERPProperty() = client.GetPropertiesList()
             Dim lngLen As Integer = proplistinDB.Count
 
             ' The upper bound is length minus one: three entries give ReDim(2), which holds
@@ -190,6 +190,7 @@ Public Class ERPInterfaceService
             ' If reading the settings throws, the proxy is treated as disabled; the other values
             ' keep whatever they held when the exception occurred.
             ObjCommon.ReadProxySettings(proxyAddress, proxyPort, proxyUsername, proxyEncodedPassword, isProxyEnabled, isUseDefaultCredentials)
+            proxyPassword = proxyEncodedPassword
             ObjCommon = Nothing
         Catch ex As Exception
             isProxyEnabled = False
@@ -197,8 +198,6 @@ Public Class ERPInterfaceService
 
         If Not isProxyEnabled Then
             If isUseDefaultCredentials Then
-                ' proxyPassword is never assigned from proxyEncodedPassword, so this credential
-                ' has an empty password.
                 Dim cred As NetworkCredential = New NetworkCredential(proxyUsername, proxyPassword)
                 WebRequest.DefaultWebProxy.Credentials = cred
             End If

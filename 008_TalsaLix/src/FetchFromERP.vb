@@ -54,7 +54,7 @@ Public Class FetchFromERP
     Private SearchKeyPropName As String = "ModelCode"
     Private SearchKeyPropDisplayName As String = "Model Code"
     ''' <summary>
-    ''' Column mapping read from the XML configuration. It is loaded only on the offline path in
+    ''' Column mapping read from the XML configuration (offline) or from the service (online) in
     ''' PopulateData. ReadExcel, GetPropertiesList, GetLocalMatchingModelCodes and CellClick all
     ''' read it.
     ''' </summary>
@@ -323,6 +323,7 @@ Public Class FetchFromERP
                 End If
             Else
                 Dim oServiceObj As New ERPInterfaceService
+                PropList = oServiceObj.GetERPPropertiesList()
                 oServiceObj = Nothing
             End If
 
@@ -1016,6 +1017,7 @@ Public Class FetchFromERP
                 Else
                     oServiceObj = New ERPInterfaceService()
                     oTable = oServiceObj.GetMatchingModelCodes(CStr(dgvModelERPData.Rows.Item(RowIndex).Cells(1).Tag))
+                    ModelNOorPartNoColumName = SearchKeyColumnName()
                 End If
 
                 If Not oTable Is Nothing Then

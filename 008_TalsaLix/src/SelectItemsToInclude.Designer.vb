@@ -24,7 +24,7 @@ Partial Class SelectItemsToInclude
         Me.chkSystemAccessories = New System.Windows.Forms.CheckBox()
         Me.chkCompAccessories = New System.Windows.Forms.CheckBox()
         Me.ButOK = New System.Windows.Forms.Button()
-        Me.GroupLine1 = New JalnoVikControls.GroupLine()
+        Me.GroupLine1 = New HyDrawControls.GroupLine()
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
         Me.PanelTop = New System.Windows.Forms.Panel()
         Me.ButCancel = New System.Windows.Forms.Button()
@@ -186,7 +186,7 @@ Partial Class SelectItemsToInclude
         Me.ResumeLayout(False)
 
     End Sub
-    Friend WithEvents GroupLine1 As JalnoVikControls.GroupLine
+    Friend WithEvents GroupLine1 As HyDrawControls.GroupLine
     Friend WithEvents ButOK As System.Windows.Forms.Button
     Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
     Friend WithEvents Panel1 As System.Windows.Forms.Panel

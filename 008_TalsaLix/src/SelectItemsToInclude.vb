@@ -1,6 +1,6 @@
 Imports System.Data.OleDb
 Imports VestLocalization
-Imports ZalviNex2020_Utility
+Imports HyDrawCAD2020_Utility
 
 Public Class SelectItemsToInclude
     Public Enum SelectionType

@@ -1,5 +1,5 @@
 Imports VestLocalization
-Imports ZalviNex2020_Utility
+Imports HyDrawCAD2020_Utility
 
 Public Class frmSelectModel
     ''' <summary>

@@ -1,0 +1,56 @@
+Namespace My
+
+    ''' <summary>
+    ''' The user's port dialog settings: the port type and port size last chosen in
+    ''' FetchPortFromLibrary, offered first the next time.
+    ''' </summary>
+    <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),
+     Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.0.0.0"),
+     Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
+
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public Property LastUsedPortSize() As String
+            Get
+                Return CType(Me("LastUsedPortSize"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("LastUsedPortSize") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public Property LastUsedPortType() As String
+            Get
+                Return CType(Me("LastUsedPortType"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("LastUsedPortType") = value
+            End Set
+        End Property
+    End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>
+        Friend ReadOnly Property Settings() As Global.HyDrawCAD_PropertyManager.My.MySettings
+            Get
+                Return Global.HyDrawCAD_PropertyManager.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
