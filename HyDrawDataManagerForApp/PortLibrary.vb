@@ -26,8 +26,9 @@ Public Class PortLibrary
 
     ''' <summary>
     ''' Sizes of one port type in the units of UnitType: only those rated for at least Pressure (when
-    ''' a number is given) and, when Flow is above 0, carrying at least Flow on the chosen line;
-    ''' ordered by the chosen line's maximum flow, smallest first.
+    ''' a number is given) and, when Flow is above 0, carrying at least Flow on the chosen line, both
+    ''' in the library's own units (the caller converts to them); ordered by the chosen line's
+    ''' maximum flow, smallest first.
     ''' </summary>
     Public Function GetPortSizeData(ByVal PressureLine As Boolean, ByVal PortType As String, ByVal Pressure As String, ByVal Flow As Double, ByVal UnitType As Integer) As DataTable
         Dim sizes As DataTable = dsPorts.Tables("PortSizes")
@@ -40,6 +41,15 @@ Public Class PortLibrary
             Dim newRow As DataRow = result.Rows.Add(row.ItemArray)
             newRow("PortType") = PortType
         Next
+        Dim flowColumn As String = If(PressureLine, "PressureLineMaxFlow", "ReturnLineMaxFlow")
+        Dim filter As New List(Of String)
+        Dim minPressure As Double
+        If Double.TryParse(If(Pressure, "").Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, minPressure) Then
+            filter.Add("RatedPressure >= " & minPressure.ToString(Globalization.CultureInfo.InvariantCulture))
+        End If
+        If Flow > 0 Then filter.Add(flowColumn & " >= " & Flow.ToString(Globalization.CultureInfo.InvariantCulture))
+        Dim view As New DataView(result, String.Join(" AND ", filter), flowColumn & ", PortSizeID", DataViewRowState.CurrentRows)
+        result = view.ToTable("PortSizes")
         If UnitType <> StoredUnitType Then
             For Each prop As DataRow In dsPorts.Tables("PortProperties").Rows
                 Dim column As String = CStr(prop("PropertyName"))
@@ -53,15 +63,7 @@ Public Class PortLibrary
                 Next
             Next
         End If
-        Dim flowColumn As String = If(PressureLine, "PressureLineMaxFlow", "ReturnLineMaxFlow")
-        Dim filter As New List(Of String)
-        Dim minPressure As Double
-        If Double.TryParse(If(Pressure, "").Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, minPressure) Then
-            filter.Add("RatedPressure >= " & minPressure.ToString(Globalization.CultureInfo.InvariantCulture))
-        End If
-        If Flow > 0 Then filter.Add(flowColumn & " >= " & Flow.ToString(Globalization.CultureInfo.InvariantCulture))
-        Dim view As New DataView(result, String.Join(" AND ", filter), flowColumn & ", PortSizeID", DataViewRowState.CurrentRows)
-        Return view.ToTable("PortSizes")
+        Return result
     End Function
 
     ''' <summary>Unit string (display name) in which GetPortSizeData reports a rated column for UnitType.</summary>

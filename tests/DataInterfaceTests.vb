@@ -93,8 +93,9 @@ Public Class DataInterfaceTests
             Dim sizes As DataTable = ports.GetPortSizeData(True, portType, "3600", 0, UnitType.kImperial)
             Assert.Equal("SAE -4,SAE -6,SAE -8", PortSizes(sizes))
             Assert.Equal(6.9, CDbl(sizes.Rows(1)("PressureLineMaxFlow")))
-            ' In metric: at least 250 bar (-4, -6, -8) and 6 l/min on the return line (-4 carries 5.7).
-            sizes = ports.GetPortSizeData(False, portType, "250", 6, UnitType.kMetric)
+            ' Given in the library's units, answered in metric: 3600 psi and 1.6 gpm on the return
+            ' line (-4 carries 5.7 l/min, 1.5 gpm).
+            sizes = ports.GetPortSizeData(False, portType, "3600", 1.6, UnitType.kMetric)
             Assert.Equal("SAE -6,SAE -8", PortSizes(sizes))
             Assert.Equal(275.8, CDbl(sizes.Rows(1)("RatedPressure")))
             Assert.Equal("bar", ports.GetPropertyUnits("RatedPressure", UnitType.kMetric))

@@ -95,8 +95,10 @@ Public Class PropertyManagerTests
     Public Sub UpdateSymbolPropertyBringsTheChangedSymbolIntoTheModel()
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Add("")
         Dim portId As ObjectId = AddPortSymbol(doc, "", "")
-        HyDrawObjectsManager.ActiveHydrawSystem = New HyDrawSystem.HyDSystem()
-        HyDrawPropertyManager.UpdateSymbolProperty(portId)
+        Dim key As String = portId.Handle.Value.ToString()
+        ' As on the host: the objects manager keeps the model of the active drawing.
+        Dim manager As New HyDrawObjectsManager()
+        manager.Initialize()
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
             Dim ent As Entity = tr.GetObject(portId, OpenMode.ForWrite)
             Dim data As HyDrawSystem.Properties = New SymbolProperty(doc).ReadModelProperties(ent)
@@ -104,12 +106,13 @@ Public Class PropertyManagerTests
             Call New SymbolProperty(doc).SaveSymbolProperties(ent, data, "ModelData")
             tr.Commit()
         End Using
+        Assert.Equal("", CType(HyDrawObjectsManager.ActiveHydrawSystem.GetItembyID(key), HyDrawSystem.Port).ModelData.Item("PortSize").Value)
 
         HyDrawPropertyManager.UpdateSymbolProperty(portId)
 
+        manager.Terminate()
         Assert.Equal(1, HyDrawObjectsManager.ActiveHydrawSystem.Ports.Count)
-        Dim oPort As HyDrawSystem.Port = HyDrawObjectsManager.ActiveHydrawSystem.GetItembyID(portId.Handle.Value.ToString())
-        Assert.Equal("SAE -8", oPort.ModelData.Item("PortSize").Value)
+        Assert.Equal("SAE -8", CType(HyDrawObjectsManager.ActiveHydrawSystem.GetItembyID(key), HyDrawSystem.Port).ModelData.Item("PortSize").Value)
         doc.CloseAndDiscard()
     End Sub
 

@@ -416,8 +416,8 @@ Partial Public Class HyDrawObjectsManager
         If CompType.ToUpper() = "PORT" Then
             IncludinPartList = True
         Else
-            If (HydrwComp.InternalProperties("IncludedinPartsList").Value) Or
-                (Not HydrwComp.InternalProperties("IncludedinPartsList").Value And Not DREGsetting.ExcludeAccessories) Then
+            If CBool(HydrwComp.InternalProperties("IncludedinPartsList").Value) Or
+                (Not CBool(HydrwComp.InternalProperties("IncludedinPartsList").Value) And Not DREGsetting.ExcludeAccessories) Then
                 IncludinPartList = True
             End If
         End If
