@@ -123,7 +123,7 @@ Public Class PropertyManagerExamples
             For Each acc As Accessory In comp.Accessories
                 ids.Add(acc.NameID & "=" & acc.ItemID.Value)
             Next
-            doc.Editor.WriteMessage(vbLf & "Outside the parts list: " & comp.Symbol.ItemID.Value & " accessories " & String.Join(" ", ids))
+            doc.Editor.WriteMessage(vbLf & "Outside the parts list: " & comp.Symbol.ItemID.Value & " accessories " & String.Join(" ", ids) & vbLf)
         Next
     End Sub
 
