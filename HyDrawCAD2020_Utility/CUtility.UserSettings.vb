@@ -5,16 +5,23 @@ Imports System.Xml
 ''' HYDRAW_SETTINGS names, else HyDraw\UserSettings.xml in the user's application data folder.
 ''' It holds one element per setting under the root HyDrawUserSettings, e.g.
 ''' &lt;HyDrawUserSettings&gt;&lt;ERPPath&gt;C:\ERP\Items.xlsx&lt;/ERPPath&gt;&lt;/HyDrawUserSettings&gt;.
-''' A missing file, element or empty value gives the default. The file is read once, when the
-''' CUtility is created.
+''' A missing file, element or empty value gives the default. The file is read when the CUtility
+''' is created and again when it has changed since (a setting saved by a command meanwhile).
 ''' </summary>
 Partial Public Class CUtility
 
     Public Const UserSettingsVariable As String = "HYDRAW_SETTINGS"
     Private ReadOnly UserValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private UserValuesRead As Date
 
     Public Sub New()
+        ReadUserValues()
+    End Sub
+
+    Private Sub ReadUserValues()
         Dim file As String = UserSettingsFile()
+        UserValues.Clear()
+        UserValuesRead = IO.File.GetLastWriteTimeUtc(file)
         If Not IO.File.Exists(file) Then Exit Sub
         Dim xml As New XmlDocument()
         Try
@@ -47,6 +54,7 @@ Partial Public Class CUtility
 
     Private Function UserValue(ByVal name As String, ByVal defaultValue As String) As String
         Dim value As String = Nothing
+        If IO.File.GetLastWriteTimeUtc(UserSettingsFile()) <> UserValuesRead Then ReadUserValues()
         If UserValues.TryGetValue(name, value) AndAlso value <> String.Empty Then Return value
         Return defaultValue
     End Function
