@@ -586,7 +586,11 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub WriteMessage(message As String, ParamArray parameter As Object())
             If parameter IsNot Nothing AndAlso parameter.Length > 0 Then message = String.Format(message, parameter)
             Console.Write(message)
+            If message <> "" Then MessageOpen = Not message.EndsWith(vbLf)
         End Sub
+
+        ''' <summary>True while the last message has not ended its line (the host's prompt then starts a new one).</summary>
+        Public Shared Property MessageOpen As Boolean
 
         Public Sub Regen()
         End Sub

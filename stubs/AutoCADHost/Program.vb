@@ -119,6 +119,8 @@ Public Module Program
         While going
             run(Sub() going = Host.RunSent())
             If Not going Then Exit While
+            If Autodesk.AutoCAD.EditorInput.Editor.MessageOpen Then Console.WriteLine()
+            Autodesk.AutoCAD.EditorInput.Editor.MessageOpen = False
             Console.Write("Command: ")
             Dim line As String = ReadCommand()
             If line Is Nothing Then
