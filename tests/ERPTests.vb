@@ -132,6 +132,8 @@ Public Class ERPTests
 
     <Fact>
     Public Sub ServiceAnswersAsTheWorkbookDoesOffline()
+        ' As the host stand-in runs its commands: without the Windows Forms synchronization context.
+        WindowsFormsSynchronizationContext.AutoInstall = False
         Dim codes As String() = {"PMP-20", "DCV-10", "SK-2", "XV-99"}
         Dim offlineValues, offlineMatches As DataTable
         Using window As FetchFromERP = LoadedWindow("PMP-20")

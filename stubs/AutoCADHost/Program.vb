@@ -56,6 +56,9 @@ Public Module Program
         HostInput.Echo = Console.IsInputRedirected
 
         Dim drawing As String = If(args.Length > 0, args(0), Nothing)
+        ' No Windows Forms synchronization context on the command thread: Mono's HTTP channel completes
+        ' a synchronous service call through it, which the waiting thread never runs.
+        WindowsFormsSynchronizationContext.AutoInstall = False
         Try
             mUi = New Control()
             mUi.CreateControl()
