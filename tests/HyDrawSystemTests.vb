@@ -132,6 +132,22 @@ Public Class HyDrawSystemTests
     End Sub
 
     <Fact>
+    Public Sub OnePartShowsItsModelDataInItsSection()
+        Dim comp As HyDrawSystem.Component = NewComponent("2", "30")
+        comp.ModelData.AddProperty(New PropertySpec("ModelCode", "Model code", "DCV-10"))
+        Using form As New Form, grid As New HyDrawPropertyGrid With {.Dock = DockStyle.Fill}
+            form.Controls.Add(grid)
+            form.Show()
+            grid.SelectedObjects = {comp}
+
+            Dim section As Control = grid.Controls.Find("PropModelDataGrid", True)(0)
+            Dim rows As PropertyGrid = section.Controls.Find("PropGrid", True)(0)
+            Assert.Equal("Model code", rows.SelectedGridItem.Label)
+            Assert.Equal("DCV-10", rows.SelectedGridItem.Value)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ResManagerGivesTheTextForAKey()
         Dim res As New ResManager
         Assert.Equal("No model data available.", res.GetString("NoModelDataAvailable"))

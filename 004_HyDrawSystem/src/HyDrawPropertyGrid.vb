@@ -3,17 +3,17 @@ Imports VestLocalization
 ''' <summary>
 ''' Hosts the property grids laid out in the designer file and sits between them and the host
 ''' application. Selections come in through SelectedObjects, which sets the part-list or
-''' plugged-port checkbox on the symbol grid and collapses every grid. Button, focus and selection
-''' events from the child grids are raised again as this control's own events, with this control as
-''' the sender. Clipboard, highlight and column-width calls are passed on to several child grids in
-''' turn.
+''' plugged-port checkbox on the symbol grid; one part is shown across the grids, more than one
+''' collapses every grid. Button, focus and selection events from the child grids are raised again
+''' as this control's own events, with this control as the sender. Clipboard, highlight and
+''' column-width calls are passed on to several child grids in turn.
 ''' </summary>
 Public Class HyDrawPropertyGrid
 
     ''' <summary>
-    ''' Cleared by every SelectedObjects assignment. When an array of more than one item is
-    ''' assigned, it is left holding the last item the scan loop visited; otherwise it stays
-    ''' Nothing.
+    ''' Cleared by every SelectedObjects assignment. When a non-empty array is assigned, it is left
+    ''' holding the last item the scan loop visited, which for one item is that item; otherwise it
+    ''' stays Nothing.
     ''' </summary>
     Private varSelectedObject As Object
     ''' <summary>
@@ -33,8 +33,7 @@ Public Class HyDrawPropertyGrid
     Private VarConfCardgVisible As Boolean = False
     Private VarConfCardgeEnabled As Boolean = True
     ''' <summary>
-    ''' Written by the multi-selection branch of SelectedObjects when the symbol grid shows its
-    ''' part-list checkbox.
+    ''' Written by SelectedObjects when the symbol grid shows its part-list checkbox.
     ''' </summary>
     Private VarIncludeinPartListVisible As Boolean = True
     Private SymbolLibraryPath As String = String.Empty
@@ -45,8 +44,8 @@ Public Class HyDrawPropertyGrid
     Private resManager As New ResManager
 
     ''' <summary>
-    ''' Read-only. It returns Nothing after a Nothing or single-item assignment, and the last array
-    ''' element after a multi-item assignment.
+    ''' Read-only. It returns Nothing after a Nothing or empty assignment, and the last array
+    ''' element otherwise: the part itself after a single-item assignment.
     ''' </summary>
     Public ReadOnly Property SelectedObject As Object
         Get
@@ -88,20 +87,22 @@ Public Class HyDrawPropertyGrid
 
     End Sub
     ''' <summary>
-    ''' Only arrays with more than one item change the display. A single-item array is only stored,
-    ''' and Nothing only clears SelectedObject.
+    ''' A single-item array shows that part: its symbol, design data, model data, accessories and
+    ''' linked documents and CAD files each in their own grid, expanded. An array with more than one
+    ''' item clears and collapses the grids. An empty array is only stored, and Nothing only clears
+    ''' SelectedObject.
     ''' </summary>
     Public Property SelectedObjects() As Object()
         Get
             Return varSelectedObjects
         End Get
         Set(ByVal value() As Object)
-            ' Reset before anything else, so a Nothing or single-item assignment always leaves
+            ' Reset before anything else, so a Nothing or empty assignment always leaves
             ' SelectedObject empty.
             varSelectedObject = Nothing
             If Not value Is Nothing Then
                 varSelectedObjects = value
-                If value.Length > 1 Then
+                If value.Length > 0 Then
                     ' The part-number and port states start empty, take the text "True" or "False"
                     ' from the first item that has data, and become "Intermediate" when a later
                     ' item disagrees.
@@ -228,6 +229,19 @@ Public Class HyDrawPropertyGrid
                         PropSymbolGrid.ChkIncludePartList.Enabled = False
                         PropSymbolGrid.ChkPlugPort.Visible = False
                         PropSymbolGrid.ChkPlugPort.Enabled = False
+                    End If
+
+                    ' One part: each grid gets its share of the part's data and is expanded. A part
+                    ' holds no sub-system contents or nets, so those grids stay empty.
+                    If varSelectedObjects.Length = 1 Then
+                        PropSymbolGrid.SelectedObject = varSelectedObject.Symbol
+                        PropDesignReqrmentGrid.SelectedObject = varSelectedObject.DesignData
+                        PropModelDataGrid.SelectedObject = varSelectedObject.ModelData
+                        PropAccessoriesGrid.SelectedObject = varSelectedObject.Accessories
+                        PropLinkedDocument.SelectedObject = varSelectedObject.LinkedData.LinkedDocuments
+                        PropLinkedCADFiles.SelectedObject = varSelectedObject.LinkedData.LinkedGeometries
+                        SetForSingleSelect()
+                        Exit Property
                     End If
 
                     ' None of the other grids show data for a multi-selection, so they are all
@@ -747,7 +761,7 @@ Public Class HyDrawPropertyGrid
         End Set
     End Property
     ''' <summary>
-    ''' Also set to True by SelectedObjects when a multi-selection shows the part-list checkbox. The
+    ''' Also set to True by SelectedObjects when a selection shows the part-list checkbox. The
     ''' setter itself changes no control.
     ''' </summary>
     Public Property IncludeinPartListVisible() As Boolean
