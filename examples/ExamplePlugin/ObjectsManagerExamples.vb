@@ -4,6 +4,7 @@ Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Runtime
 Imports HyDrawCAD_InsertSymbol
 Imports HyDrawCAD_ObjectsManager
+Imports HyDrawCAD_PropertyManager
 Imports HyDrawSystem
 
 ''' <summary>
@@ -44,7 +45,9 @@ Public Class ObjectsManagerExamples
 
     ''' <summary>
     ''' SHOWPROPERTYGRID: the parts of the active model among the selected objects, shown in a
-    ''' property grid on a modeless form.
+    ''' property grid on a modeless form. As the host, it writes the grid's edits to the symbols:
+    ''' the model data on the model data Save button, and the part-list state of the components when
+    ''' "Exclude from Parts List" is ticked or cleared.
     ''' </summary>
     <CommandMethod("SHOWPROPERTYGRID")>
     Public Sub ShowPropertyGrid()
@@ -64,8 +67,39 @@ Public Class ObjectsManagerExamples
         Dim form As New Form With {.Text = "HyDraw properties", .Width = 420, .Height = 640}
         form.Controls.Add(grid)
         grid.SelectedObjects = parts.ToArray()
+        AddHandler grid.ModelDataSaveButtonClick,
+            Sub(s, e) SaveParts(grid, grid.SelectedObjects, Sub(props, ent, part) props.SaveSymbolProperties(ent, part.ModelData, "ModelData"))
+        AddHandler grid.IncludeInPartListClick,
+            Sub(excluded) SaveParts(grid, grid.SelectedObjects.OfType(Of Component),
+                                    Sub(props, ent, part)
+                                        part.InternalProperties("IncludedinPartsList").Value = (Not excluded).ToString()
+                                        props.SaveSymbolProperties(ent, part.InternalProperties, "InternalProperties")
+                                    End Sub)
         form.Show()
         ed.WriteMessage(vbLf & parts.Count & " part(s) shown." & vbLf)
+    End Sub
+
+    ''' <summary>
+    ''' Writes each of the parts to its symbol with write, brings the model up to date, and shows the
+    ''' model's new parts in the grid again.
+    ''' </summary>
+    Private Shared Sub SaveParts(ByVal grid As HyDrawPropertyGrid, ByVal parts As IEnumerable(Of Object), ByVal write As Action(Of SymbolProperty, Entity, ComponentBase))
+        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
+        Dim ids As New List(Of ObjectId)
+        Using docLock As DocumentLock = doc.LockDocument()
+            Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                For Each part As ComponentBase In parts
+                    Dim id As ObjectId = doc.Database.GetObjectId(False, New Handle(CLng(part.Symbol.ShapeID)), Nothing)
+                    write(New SymbolProperty(doc), tr.GetObject(id, OpenMode.ForWrite), part)
+                    ids.Add(id)
+                Next
+                tr.Commit()
+            End Using
+        End Using
+        For Each id As ObjectId In ids
+            HyDrawPropertyManager.UpdateSymbolProperty(id)
+        Next
+        grid.SelectedObjects = grid.SelectedObjects.Select(Function(part) HyDrawObjectsManager.ActiveHydrawSystem.GetItembyID(part.Symbol.ShapeID)).ToArray()
     End Sub
 
     ''' <summary>
