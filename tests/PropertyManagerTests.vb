@@ -92,6 +92,25 @@ Public Class PropertyManagerTests
     End Sub
 
     <Fact>
+    Public Sub MetricDialogPreselectsTheSmallestSizeCarryingTheFlowInLitresPerMinute()
+        Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Add("")
+        Dim portId As ObjectId = AddPortSymbol(doc, "200", "60")
+        FetchPortFromLibrary.SetResourceManager(New VestLocalization.ResManager())
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            Dim ent As Entity = tr.GetObject(portId, OpenMode.ForRead)
+            Dim oPort As New HyDrawSystem.Port()
+            Call New SymbolProperty(doc).ReadData(ent, oPort)
+            Using dialog As New FetchPortFromLibrary(oPort, ent, HyDrawCAD2020_Utility.Settings.EnumUnitType.Metric)
+                dialog.Show()
+                dialog.ComboPortType.Text = "SAE straight thread"
+                ' SAE -10 carries 72.3 l/min; SAE -6 (26.1 l/min) would be picked for 60 l/min taken as 15.9 gpm.
+                Assert.Equal("SAE -10", dialog.ComboPortSize.Text)
+            End Using
+        End Using
+        doc.CloseAndDiscard()
+    End Sub
+
+    <Fact>
     Public Sub UpdateSymbolPropertyBringsTheChangedSymbolIntoTheModel()
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Add("")
         Dim portId As ObjectId = AddPortSymbol(doc, "", "")

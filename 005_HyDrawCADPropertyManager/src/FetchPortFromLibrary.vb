@@ -343,8 +343,9 @@ Public Class FetchPortFromLibrary
             Dim I1 As Integer = 1
             If StrFlow <> String.Empty Then
                 ' Gets the 1-based list position for the given flow on the chosen line kind. An
-                ' empty flow is looked up as "0".
-                I1 = oPortSizeList(LBPressurelinePort, StrFlow)
+                ' empty flow is looked up as "0". The list is in the drawing's units, so the flow
+                ' is taken as entered, not as converted above.
+                I1 = oPortSizeList(LBPressurelinePort, TxtFlow.Text)
             Else
                 I1 = oPortSizeList(LBPressurelinePort, "0")
             End If
