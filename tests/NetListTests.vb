@@ -137,6 +137,28 @@ Public Class NetListTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RenamedNet_LosesItsHighlightWhenAnotherRowIsSelected()
+        Dim doc As Document = Open(ExampleDrawing)
+        FShowNetList.SetResourceManager(New VestLocalization.ResManager())
+        Using form As New FShowNetList()
+            HostInput.Enqueue("2F 32 34 36 38 3A 3B 3C 3D")
+            Assert.True(form.PrepareNetInfo())
+            form.Show()
+            Dim grid As DataGridView = form.Controls.Find("NetListDataGridView", True)(0)
+            grid.CurrentCell = grid.Rows(1).Cells("NetName")
+            grid.CurrentCell = grid.Rows(0).Cells("NetName")
+            grid.Rows(0).Cells("NetName").Value = "SUPPLY"
+            grid.CurrentCell = grid.Rows(1).Cells("NetName")
+            Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+                Dim weight = Function(h As Long) CType(tr.GetObject(doc.Database.GetObjectId(False, New Handle(h), 0), OpenMode.ForRead), Entity).LineWeight
+                Assert.NotEqual(LineWeight.LineWeight030, weight(&H3A))
+                Assert.Equal(LineWeight.LineWeight030, weight(&H3B))
+            End Using
+            form.Close()
+        End Using
+    End Sub
+
     ''' <summary>Answers the save dialog shown during the test: types the file name and presses Save.</summary>
     Private NotInheritable Class SaveDialogAnswer
         Implements IDisposable

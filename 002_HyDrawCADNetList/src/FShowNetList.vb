@@ -433,10 +433,11 @@ Public Class FShowNetList
                     If strNewNetName.ToUpper(resManager.GetEnCurrentCulture) <> strOldNetName.ToUpper(resManager.GetEnCurrentCulture) Then
                         ' A lookup by the new name returning Nothing is taken to mean no other net
                         ' has that name. Only then is the net renamed and the Tag moved to the new
-                        ' name.
+                        ' name, as is the column's Tag when it names this net as the highlighted one.
                         If oNetLists(strNewNetName) Is Nothing Then
                             oNetLists(strOldNetName).NetName = strNewNetName
                             NetListDataGridView.Rows(e.RowIndex).Cells("NetName").Tag = strNewNetName
+                            If NetListDataGridView.Columns("NetName").Tag = strOldNetName Then NetListDataGridView.Columns("NetName").Tag = strNewNetName
                         Else
                             MsgBox(strNewNetName & " " & resManager.GetString("AlreadyExistsEnterADifferentName"), MsgBoxStyle.OkOnly, MsgCaption)
 
