@@ -224,11 +224,13 @@ Public Class ActivationUtility
 
     ''' <summary>
     ''' A request file for the publisher: its kind, when it was made, and the contact details and
-    ''' key the user entered. It grants nothing by itself.
+    ''' key the user entered. It grants nothing by itself. It declares utf-8, the encoding the
+    ''' wizard writes the file in (a string builder would otherwise make the writer declare utf-16).
     ''' </summary>
     Private Function BuildRequest(ByVal kind As String, ByVal vendorDictionary As Dictionary(Of String, String)) As String
         Dim text As New StringBuilder
         Using writer As XmlWriter = XmlWriter.Create(text, New XmlWriterSettings With {.Indent = True})
+            writer.WriteProcessingInstruction("xml", "version=""1.0"" encoding=""utf-8""")
             writer.WriteStartElement("LicenseRequest")
             writer.WriteAttributeString("type", kind)
             writer.WriteAttributeString("created", Date.UtcNow.ToString("o"))
