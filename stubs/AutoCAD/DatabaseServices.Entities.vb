@@ -552,11 +552,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return result
         End Function
 
-        ''' <summary>Moves the text with the transform; a mirroring shows as IsMirroredInX.</summary>
+        ''' <summary>
+        ''' Moves the text with the transform; a mirroring shows as IsMirroredInX. A mirroring is told
+        ''' by the in-plane turn of the text's axes, as a half turn about a line in the plane
+        ''' (Matrix3d.Mirroring(Line3d)) turns the text over with a positive determinant.
+        ''' </summary>
         Public Overrides Sub TransformBy(transform As Matrix3d)
             Dim xdir As Vector3d = New Vector3d(Math.Cos(Rotation), Math.Sin(Rotation), 0).TransformBy(transform)
             Dim ydir As Vector3d = New Vector3d(-Math.Sin(Rotation), Math.Cos(Rotation), 0).TransformBy(transform)
-            Dim mirrored As Boolean = transform.Determinant < 0
+            Dim mirrored As Boolean = xdir.X * ydir.Y - xdir.Y * ydir.X < 0
             If mirrored Then xdir = xdir.Negate()
             SetValInternal("Position", Position.TransformBy(transform))
             SetValInternal("AlignmentPoint", AlignmentPoint.TransformBy(transform))
@@ -672,7 +676,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Overrides Sub TransformBy(transform As Matrix3d)
             Dim xdir As Vector3d = New Vector3d(Math.Cos(Rotation), Math.Sin(Rotation), 0).TransformBy(transform)
             Dim ydir As Vector3d = New Vector3d(-Math.Sin(Rotation), Math.Cos(Rotation), 0).TransformBy(transform)
-            If transform.Determinant < 0 Then xdir = xdir.Negate()
+            If xdir.X * ydir.Y - xdir.Y * ydir.X < 0 Then xdir = xdir.Negate()
             SetVal("Location", Location.TransformBy(transform))
             SetVal("Rotation", GeometryMath.NormalizeAngle(Math.Atan2(xdir.Y, xdir.X)))
             SetVal("TextHeight", TextHeight * ydir.Length)
