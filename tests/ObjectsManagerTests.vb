@@ -94,6 +94,39 @@ Public Class ObjectsManagerTests
         End Try
     End Sub
 
+    ''' <summary>The assembly IDs of the symbols inside a sub-system's definition, as the program reads them.</summary>
+    Private Shared Function ChildAssemblyIDs(ByVal doc As Document, ByVal subSystem As Component) As String()
+        Dim ids As New List(Of String)
+        Dim symbols As New HyDrawCAD_InsertSymbol.SymbolProperty(doc)
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            Dim ref As BlockReference = tr.GetObject(doc.Database.GetObjectId(False, New Handle(CLng(subSystem.Symbol.ShapeID)), 0), OpenMode.ForRead)
+            For Each id As ObjectId In CType(tr.GetObject(ref.BlockTableRecord, OpenMode.ForRead), BlockTableRecord)
+                Dim child As Entity = tr.GetObject(id, OpenMode.ForRead)
+                If Not symbols.IsValidSymbol(child) Then Continue For
+                Dim part As New Component
+                symbols.ReadData(child, part)
+                ids.Add(If(part.Symbol.AssemblyID Is Nothing, "", part.Symbol.AssemblyID.Value))
+            Next
+            tr.Commit()
+        End Using
+        Return ids.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub CopyOfASubSystemLeavesTheOriginalsChildrenAsTheyWere()
+        Dim manager As HyDrawObjectsManager = Nothing
+        Dim doc As Document = Start(manager)
+        Try
+            Dim original As Component = ComponentWithID(doc, "4")
+            HostInput.Enqueue(Hex(original), "0,0", "0,40", "")
+            Host.Execute("COPY")
+            Assert.Equal({"", ""}, ChildAssemblyIDs(doc, original))
+            Assert.Equal({"5", "5"}, ChildAssemblyIDs(doc, ComponentWithID(doc, "5")))
+        Finally
+            manager.Terminate()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub NewItemIDsFollowTheNamingStyleAndEquivalentParts()
         Dim model As New HyDSystem

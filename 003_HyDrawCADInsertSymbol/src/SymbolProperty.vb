@@ -171,12 +171,21 @@ Public Class SymbolProperty
 
     ''' <summary>
     ''' Sets the AssemblyID of every symbol inside a sub-system's definition (and their ASSEMBLYID
-    ''' attributes) to the sub-system's item ID.
+    ''' attributes) to the sub-system's item ID. A definition that other references share (as a
+    ''' copy's does) is first copied for this one, so theirs keep their children's IDs.
     ''' </summary>
     Public Sub UpadateSubSystemChildAssemblyID(ByVal SubSystemID As ObjectId)
         EditEntity(SubSystemID, Sub(tr, ent)
                                     Dim parentID As String = GetItemID(ent, tr)
                                     Dim definition As BlockTableRecord = tr.GetObject(CType(ent, BlockReference).BlockTableRecord, OpenMode.ForRead)
+                                    If definition.GetBlockReferenceIds(True, False).Count > 1 Then
+                                        Using copy As Database = Db.Wblock(definition.ObjectId)
+                                            ent.UpgradeOpen()
+                                            CType(ent, BlockReference).BlockTableRecord = Db.Insert(String.Empty, copy, True)
+                                        End Using
+                                        definition = tr.GetObject(CType(ent, BlockReference).BlockTableRecord, OpenMode.ForWrite)
+                                        definition.Name = Guid.NewGuid().ToString()
+                                    End If
                                     For Each childID As ObjectId In definition
                                         Dim child As Entity = TryCast(tr.GetObject(childID, OpenMode.ForRead), Entity)
                                         If child Is Nothing OrElse Not IsValidSymbol(child) Then Continue For
