@@ -94,6 +94,33 @@ Public Class ObjectsManagerTests
         End Try
     End Sub
 
+    ''' <summary>The text an envelope names as its item ID's; that text must name the envelope as its owner.</summary>
+    Private Shared Function ItemIDText(ByVal doc As Document, ByVal envelope As Envelope) As DBText
+        Dim symbols As New HyDrawCAD_InsertSymbol.SymbolProperty(doc)
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            Dim ent As Entity = tr.GetObject(doc.Database.GetObjectId(False, New Handle(CLng(envelope.Symbol.ShapeID)), 0), OpenMode.ForRead)
+            Dim text As DBText = tr.GetObject(doc.Database.GetObjectId(False, New Handle(CLng(symbols.GetEnvDisplayTextHandles(ent)(1))), 0), OpenMode.ForRead)
+            Assert.Equal(envelope.Symbol.ShapeID, symbols.GetEnvHandleOfDisplayText(text))
+            tr.Commit()
+            Return text
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub CopyOfAnEnvelopeWithItsTextShowsTheNewNumberOnTheCopiedText()
+        Dim manager As HyDrawObjectsManager = Nothing
+        Dim doc As Document = Start(manager)
+        Try
+            Dim original As Envelope = Model(doc).Envelopes(0)
+            HostInput.Enqueue(Hex(original) & " " & ItemIDText(doc, original).Handle.ToString(), "0,0", "0,-40", "")
+            Host.Execute("COPY")
+            Assert.Equal("3", ItemIDText(doc, original).TextString)
+            Assert.Equal("5", ItemIDText(doc, Model(doc).Envelopes.Cast(Of Envelope)().Single(Function(e) e.Symbol.ItemID.Value = "5")).TextString)
+        Finally
+            manager.Terminate()
+        End Try
+    End Sub
+
     ''' <summary>The assembly IDs of the symbols inside a sub-system's definition, as the program reads them.</summary>
     Private Shared Function ChildAssemblyIDs(ByVal doc As Document, ByVal subSystem As Component) As String()
         Dim ids As New List(Of String)

@@ -453,6 +453,40 @@ Public Class SymbolProperty
         el.SetAttributeValue(System.Xml.XmlConvert.EncodeLocalName(InternalName), TextHandle)
         HyDrawXData.WriteXml(oEntity, root)
     End Sub
+
+    ''' <summary>
+    ''' Joins the envelopes and lines among the objects one command made (NewIDs) to the display
+    ''' texts made with them. A copy's data still names its original's texts, and a copied text still
+    ''' names the original as its owner: the copy takes the new text that carries the same data as
+    ''' the text it names, and that text names the copy as its owner.
+    ''' </summary>
+    Public Sub JoinCopiedDisplayTexts(ByVal NewIDs As ObjectIdCollection)
+        Using docLock As DocumentLock = LockDocument()
+            Using tr As Transaction = Db.TransactionManager.StartTransaction()
+                For Each id As ObjectId In NewIDs
+                    Dim ent As Entity = TryCast(tr.GetObject(id, OpenMode.ForRead, True), Entity)
+                    For Each entry As KeyValuePair(Of String, String) In HyDrawXData.DisplayTextHandles(HyDrawXData.ReadXml(ent))
+                        Dim named As DBObject = Nothing
+                        Dim handleValue As Long
+                        Try
+                            If Long.TryParse(entry.Value, NumberStyles.Integer, CultureInfo.InvariantCulture, handleValue) Then named = tr.GetObject(Db.GetObjectId(False, New Handle(handleValue), 0), OpenMode.ForRead, True)
+                        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                        End Try
+                        Dim data As XElement = If(named Is Nothing OrElse NewIDs.Contains(named.ObjectId), Nothing, HyDrawXData.ReadDisplayTextXml(named))
+                        If data Is Nothing Then Continue For
+                        For Each textID As ObjectId In NewIDs
+                            Dim text As DBText = TryCast(tr.GetObject(textID, OpenMode.ForRead, True), DBText)
+                            If text Is Nothing OrElse Not XNode.DeepEquals(HyDrawXData.ReadDisplayTextXml(text), data) Then Continue For
+                            AddXdataToDisplayText(mDocument, tr, text, ent.Handle.Value.ToString(CultureInfo.InvariantCulture))
+                            AddEnvelopeDisplayTextHandle(ent, System.Xml.XmlConvert.DecodeName(entry.Key), text.Handle.Value.ToString(CultureInfo.InvariantCulture))
+                            Exit For
+                        Next
+                    Next
+                Next
+                tr.Commit()
+            End Using
+        End Using
+    End Sub
 #End Region
 
 #Region "Balloons"

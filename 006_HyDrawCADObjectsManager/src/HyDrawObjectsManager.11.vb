@@ -132,6 +132,7 @@ Partial Public Class HyDrawObjectsManager
                     prefix = HyDrawCAD2020_Utility.CUtility.GetISOPrefix(ActiveDWGDocument)
                 End If
 
+                Call New SymbolProperty(ActiveDWGDocument).JoinCopiedDisplayTexts(NewSymbols)
                 For Each item As ObjectId In NewSymbols
                     ' Symbols appended and then erased within the same command are skipped, so
                     ' nothing erased is added to the system.
@@ -267,6 +268,9 @@ Partial Public Class HyDrawObjectsManager
                     prefix = HyDrawCAD2020_Utility.CUtility.GetISOPrefix(ActiveDWGDocument)
                 End If
                 SymProperty = New SymbolProperty(ActiveDWGDocument)
+                ' Copies are joined to the texts copied with them before they are numbered, so
+                ' their numbers go to their own texts, not to the original's.
+                SymProperty.JoinCopiedDisplayTexts(NewSymbols)
                 For Each item As ObjectId In NewSymbols
                     If Not item.IsErased And Not item.IsEffectivelyErased Then
                         ' CommandInProgress is set before each add so

@@ -404,12 +404,12 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
                     If Not ID.IsNull And Not ID.IsErased Then
                         Dim acText As DBText = acTrans.GetObject(ID, OpenMode.ForWrite)
                         ' The text gets the owner's handle as a decimal string of Handle.Value.
-                        ' The owner's handle list is then rewritten under the internal name that
-                        ' GetInternalNameofText reads.
+                        ' The owner's handle list is then rewritten under the text's own internal
+                        ' name, so an envelope with several texts keeps each under its name.
                         oSymbolProperty.AddXdataToDisplayText(ActiveDWGDocument, acTrans, acText, oConn.Handle.Value.ToString)
 
                         'Update the Envelope DisplayText Handle Xdata
-                        Dim oTextName As String = GetInternalNameofText(oConn)
+                        Dim oTextName As String = GetInternalNameofDBText(acText)
                         oSymbolProperty.AddEnvelopeDisplayTextHandle(oConn, oTextName, handle)
                         acText.Dispose()
                     End If
