@@ -466,13 +466,8 @@ Public Class SymbolProperty
                 For Each id As ObjectId In NewIDs
                     Dim ent As Entity = TryCast(tr.GetObject(id, OpenMode.ForRead, True), Entity)
                     For Each entry As KeyValuePair(Of String, String) In HyDrawXData.DisplayTextHandles(HyDrawXData.ReadXml(ent))
-                        Dim named As DBObject = Nothing
-                        Dim handleValue As Long
-                        Try
-                            If Long.TryParse(entry.Value, NumberStyles.Integer, CultureInfo.InvariantCulture, handleValue) Then named = tr.GetObject(Db.GetObjectId(False, New Handle(handleValue), 0), OpenMode.ForRead, True)
-                        Catch ex As Autodesk.AutoCAD.Runtime.Exception
-                        End Try
-                        Dim data As XElement = If(named Is Nothing OrElse NewIDs.Contains(named.ObjectId), Nothing, HyDrawXData.ReadDisplayTextXml(named))
+                        Dim namedID As ObjectId = IdOfHandle(entry.Value)
+                        Dim data As XElement = If(namedID.IsNull OrElse NewIDs.Contains(namedID), Nothing, HyDrawXData.ReadDisplayTextXml(tr.GetObject(namedID, OpenMode.ForRead, True)))
                         If data Is Nothing Then Continue For
                         For Each textID As ObjectId In NewIDs
                             Dim text As DBText = TryCast(tr.GetObject(textID, OpenMode.ForRead, True), DBText)
@@ -617,18 +612,22 @@ Public Class SymbolProperty
         Return Nothing
     End Function
 
+    ''' <summary>The object of a decimal handle value as the data records it; Null when there is none.</summary>
+    Private Function IdOfHandle(ByVal value As String) As ObjectId
+        Dim handleValue As Long
+        If Not Long.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, handleValue) Then Return ObjectId.Null
+        Try
+            Return Db.GetObjectId(False, New Handle(handleValue), 0)
+        Catch ex As Autodesk.AutoCAD.Runtime.Exception
+            Return ObjectId.Null
+        End Try
+    End Function
+
     ''' <summary>The display text recorded for an internal name, or Nothing.</summary>
     Private Function DisplayText(ByVal tr As Transaction, ByVal root As XElement, ByVal internalName As String, ByVal mode As Autodesk.AutoCAD.DatabaseServices.OpenMode) As DBText
         For Each entry As KeyValuePair(Of String, String) In HyDrawXData.DisplayTextHandles(root)
             If Not String.Equals(System.Xml.XmlConvert.DecodeName(entry.Key), internalName, StringComparison.OrdinalIgnoreCase) Then Continue For
-            Dim handleValue As Long
-            If Not Long.TryParse(entry.Value, NumberStyles.Integer, CultureInfo.InvariantCulture, handleValue) Then Return Nothing
-            Dim id As ObjectId
-            Try
-                id = Db.GetObjectId(False, New Handle(handleValue), 0)
-            Catch ex As Autodesk.AutoCAD.Runtime.Exception
-                Return Nothing
-            End Try
+            Dim id As ObjectId = IdOfHandle(entry.Value)
             If id.IsNull OrElse id.IsErased Then Return Nothing
             Dim text As DBText = TryCast(tr.GetObject(id, OpenMode.ForRead), DBText)
             If text IsNot Nothing AndAlso mode = OpenMode.ForWrite Then text.UpgradeOpen()
