@@ -147,6 +147,7 @@ Partial Public Class CNetList
 
         Dim trans As Autodesk.AutoCAD.DatabaseServices.Transaction = acDoc.Database.TransactionManager.StartTransaction
         ptcol = New Geometry.Point3dCollection
+        Dim acCirc As Circle = Nothing
         Try
             Dim temppos As Geometry.Point3d = PortBlockRef.Position
 
@@ -154,7 +155,7 @@ Partial Public Class CNetList
             ' coordinates. For example, a port at (1,0) in a symbol inserted at (10,5), unrotated
             ' and unscaled, lands at (11,5).
             Dim TPoint As Geometry.Point3d = temppos.TransformBy(SymbolBlk.BlockTransform)
-            Dim acCirc As Circle = New Circle(TPoint, Vector3d.ZAxis, 0.01)
+            acCirc = New Circle(TPoint, Vector3d.ZAxis, 0.01)
             For Each oConn As Connection In oConnections.Connections
                 ' Both the port id and the symbol id must match, because a port nested in a block
                 ' definition is the same object for every insertion of that symbol block.
@@ -205,6 +206,9 @@ Partial Public Class CNetList
         Catch ex As Exception
             trans.Abort()
         Finally
+            If acCirc IsNot Nothing Then
+                acCirc.Dispose()
+            End If
             trans.Dispose()
         End Try
         Return IsConnected
@@ -316,7 +320,7 @@ Partial Public Class CNetList
 #Region "Private Code"
     ''' <summary>
     ''' Builds nets from scratch by tracing connection lines, in a fixed order. Old error dots are
-    ''' hidden, then symbols and lines are read. Validation throws before any net is built if a port
+    ''' erased, then symbols and lines are read. Validation throws before any net is built if a port
     ''' has several lines or an item ID is missing or duplicated. Bounding boxes must exist before
     ''' CheckSymbolsConnection, which uses them to excuse ports on another symbol's outline.
     ''' Scanning then assigns NET-n names, dots mark free ports and line ends, nets sharing a
@@ -783,8 +787,8 @@ Partial Public Class CNetList
 
     End Sub
     ''' <summary>
-    ''' Hides, rather than erases, every Hatch in model space under a document lock, then refreshes
-    ''' the screen. Any error rolls back all visibility changes made in the pass.
+    ''' Erases every error-dot block reference in model space under a document lock, then refreshes
+    ''' the screen. Any error rolls back all erasures made in the pass.
     ''' </summary>
     Private Sub DeleteErrorDots()
         Dim acTrans As Autodesk.AutoCAD.DatabaseServices.Transaction = acDoc.Database.TransactionManager.StartTransaction
@@ -794,9 +798,10 @@ Partial Public Class CNetList
             Dim acBlkTblRec As BlockTableRecord = acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
 
             For Each acObjId As Autodesk.AutoCAD.DatabaseServices.ObjectId In acBlkTblRec
-                Dim acEnt As Entity = acTrans.GetObject(acObjId, OpenMode.ForWrite)
-                If TypeOf acEnt Is Hatch Then
-                    acEnt.Visible = False
+                Dim acEnt As Entity = acTrans.GetObject(acObjId, OpenMode.ForRead)
+                If TypeOf acEnt Is BlockReference AndAlso CType(acEnt, BlockReference).Name = "HyDrawNetListErrorDot" Then
+                    acEnt = acTrans.GetObject(acObjId, OpenMode.ForWrite, False, True)
+                    acEnt.Erase()
                 End If
                 acEnt = Nothing
             Next
@@ -994,6 +999,8 @@ Partial Public Class CNetList
         ptColl = New Geometry.Point3dCollection
         Dim ps As IntPtr
         Polylin1.IntersectWith(Polyline2, Intersect.OnBothOperands, ptColl, ps, ps)
+        Polylin1.Dispose()
+        Polyline2.Dispose()
 
         If ptColl.Count > 0 Then
             bOverlaps = True
@@ -1390,7 +1397,7 @@ Partial Public Class CNetList
         acLckDoc = acDoc.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, False)
         Try
             For i = 1 To varSymbols.Count
-                Dim oBlockRef As BlockReference = varSymbols(i)
+                Dim oBlockRef As BlockReference = acTrans.GetObject(CType(varSymbols(i), BlockReference).ObjectId, OpenMode.ForRead)
 
                 Dim sXMLStr As String = SaveNetInfoInSymbol(oBlockRef)
                 Dim oResultBuffer As ResultBuffer = GetBufferFromString(sXMLStr, AppName)
@@ -1549,9 +1556,9 @@ continueOnNextNode_:
                     oNet.ItemID = oSymbolproperty.GetItemID(oBlockRef.ObjectId) Then
                     retStr = retStr & "<port"
                     retStr = retStr & " ID = " & Chr(34) & oNet.PortID & Chr(34)
-                    retStr = retStr & " PortName = " & Chr(34) & oNet.PortName & Chr(34)
-                    retStr = retStr & " PortInternalName = " & Chr(34) & oNet.PortInternalName & Chr(34)
-                    retStr = retStr & " NetName = " & Chr(34) & oNets.NetName & Chr(34)
+                    retStr = retStr & " PortName = " & Chr(34) & System.Security.SecurityElement.Escape(oNet.PortName) & Chr(34)
+                    retStr = retStr & " PortInternalName = " & Chr(34) & System.Security.SecurityElement.Escape(oNet.PortInternalName) & Chr(34)
+                    retStr = retStr & " NetName = " & Chr(34) & System.Security.SecurityElement.Escape(oNets.NetName) & Chr(34)
                     retStr = retStr & " NetPressure = " & Chr(34) & oNets.NetPressure & Chr(34)
                     retStr = retStr & " NetUnit = " & Chr(34) & oNets.NetUnit & Chr(34)
                     retStr = retStr & "/>"
@@ -2779,7 +2786,7 @@ continueOnNextNode_:
                                         oExtConn.ReadData(obline, oClspConnNn)
                                         Dim S As Double = 1E+14
                                         If Not oClspConnNn Is Nothing Then
-                                            If Not oClspConnNn.ModelData Is Nothing And Not CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure") Is Nothing Then
+                                            If Not oClspConnNn.ModelData Is Nothing AndAlso Not CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure") Is Nothing Then
                                                 If Not CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure").Value = String.Empty Then
                                                     S = CDbl(CStr(CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure").Value))
                                                 End If
