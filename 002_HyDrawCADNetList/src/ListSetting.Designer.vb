@@ -44,6 +44,7 @@ Partial Public Class Lists
     Public Property Formats(ByVal oListName As String) As ListFormats
         Get
             Dim iLoop As Integer
+            If itemsLists Is Nothing Then Return Nothing
             For iLoop = 0 To itemsLists.Length - 1
                 If itemsLists(iLoop).ListName.ToUpper = oListName.ToUpper Then
                     Return itemsLists(iLoop)
@@ -53,6 +54,7 @@ Partial Public Class Lists
         End Get
         Set(ByVal Value As ListFormats)
             Dim iLoop As Integer
+            If itemsLists Is Nothing Then Exit Property
             For iLoop = 0 To itemsLists.Length - 1
                 If itemsLists(iLoop).ListName.ToUpper = oListName.ToUpper Then
                     itemsLists(iLoop) = Value
@@ -258,8 +260,9 @@ Partial Public Class Formats
     End Property
 
     Public Sub AddColumn(ByVal oCol As Columns)
-        Dim iIndex As Integer = Columns.Length
-        ReDim Preserve columnsField(Columns.Length)
+        Dim iIndex As Integer = 0
+        If columnsField IsNot Nothing Then iIndex = columnsField.Length
+        ReDim Preserve columnsField(iIndex)
         columnsField(iIndex) = oCol
     End Sub
     Public Sub RemoveColumn(ByVal quantityIndex As Integer)
@@ -330,6 +333,7 @@ Partial Public Class Columns
     Public ReadOnly Property IntColAlignment() As String
         Get
             Dim objCultureInfo = New System.Globalization.CultureInfo("en-US")
+            If mvrcolAlignment Is Nothing Then Return 0
             If mvrcolAlignment.ToUpper(objCultureInfo) = "LEFT" Then
                 Return 0
             ElseIf mvrcolAlignment.ToUpper(objCultureInfo) = "CENTER" Then
