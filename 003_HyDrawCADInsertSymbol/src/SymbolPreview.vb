@@ -189,6 +189,9 @@ Public Class SymbolPreview
         oEdtr = Application.DocumentManager.MdiActiveDocument.Editor
         oPrmptDblOpt = New PromptDoubleOptions(vbLf & "Enter Angle: ")
         oPromptDREs = oEdtr.GetDouble(oPrmptDblOpt)
+        If oPromptDREs.Status <> PromptStatus.OK Then
+            Return String.Empty
+        End If
         Return oPromptDREs.Value
 
 
@@ -310,9 +313,9 @@ Public Class SymbolPreview
     ''' always returns True, and an exception simply skips the rest of that frame.
     ''' </summary>
     Protected Overrides Function WorldDraw(ByVal draw As WorldDraw) As Boolean
+        'draw the entity at the specific locxation
+        Dim BR As BlockReference = Nothing
         Try
-            'draw the entity at the specific locxation
-            Dim BR As BlockReference
 
             BR = New BlockReference(InsertPoint, blkTableObjID)
             BR.ScaleFactors = New Scale3d(SymbolScale)
@@ -374,8 +377,9 @@ Public Class SymbolPreview
                 BR.Position = OrgPoint
             End If
             draw.Geometry.Draw(BR)
-            BR.Dispose()
         Catch
+        Finally
+            If BR IsNot Nothing Then BR.Dispose()
         End Try
 
         Return True
@@ -407,7 +411,7 @@ Public Class SymbolPreview
                 'check if entity is a textobject and turn visibility off if it is solenoid
                 If (TypeOf (dbGeo) Is DBText) Then
                     Dim dbText As DBText = dbGeo
-                    Dim oRb As ResultBuffer = dbText.XData
+                    Using oRb As ResultBuffer = dbText.XData
                     If (Not (oRb Is Nothing)) Then
                         Dim rbeAD As ResultBufferEnumerator
                         rbeAD = oRb.GetEnumerator()
@@ -428,13 +432,14 @@ Public Class SymbolPreview
                                     dbText.UpgradeOpen()
                                     dbText.Visible = False
                                     dbText.DowngradeOpen()
-                                    dbText.Dispose()
+                                    Exit While
                                 End If
 
                             End If
 
                         End While
                     End If
+                    End Using
 
 
                 End If
