@@ -46,6 +46,7 @@ Public Class Accessories
             Return CType(List(index), Accessory)
         End Get
         Set(ByVal value As Accessory)
+            DetachItem(CType(List(index), Accessory))
             AddHandler value.MdoelDataValueChanged, AddressOf HandleModelDataValueChanged
             AddHandler value.MdoelDataEditValueInvoked, AddressOf HandleModelDataEditValueInvoked
             AddHandler value.ItemIDChanged, AddressOf HandleItemIDChanged
@@ -63,6 +64,7 @@ Public Class Accessories
             Return CType(List(GetIndexByNameID(NameID)), Accessory)
         End Get
         Set(ByVal value As Accessory)
+            DetachItem(CType(List(GetIndexByNameID(NameID)), Accessory))
             AddHandler value.MdoelDataValueChanged, AddressOf HandleModelDataValueChanged
             AddHandler value.MdoelDataEditValueInvoked, AddressOf HandleModelDataEditValueInvoked
             AddHandler value.ItemIDChanged, AddressOf HandleItemIDChanged
@@ -158,6 +160,7 @@ Public Class Accessories
                     oTmp = List(i)
                     List(i) = List(j)
                     List(j) = oTmp
+                    strItemID = strTmp
                 End If
             Next
         Next
@@ -181,13 +184,23 @@ Public Class Accessories
                     oTmp = List(i)
                     List(i) = List(j)
                     List(j) = oTmp
+                    strNameID = strTmp
                 End If
             Next
         Next
     End Sub
 
     Public Sub RemoveAll()
+        For Each oAcc As Accessory In List
+            DetachItem(oAcc)
+        Next
         List.Clear()
+    End Sub
+
+    Private Sub DetachItem(ByVal Item As Accessory)
+        RemoveHandler Item.MdoelDataValueChanged, AddressOf HandleModelDataValueChanged
+        RemoveHandler Item.MdoelDataEditValueInvoked, AddressOf HandleModelDataEditValueInvoked
+        RemoveHandler Item.ItemIDChanged, AddressOf HandleItemIDChanged
     End Sub
 
     ''' <summary>
@@ -197,6 +210,7 @@ Public Class Accessories
     Public Sub RemoveItem(ByVal Item As Accessory)
         Try
             List.Remove(Item)
+            DetachItem(Item)
             ' Must run after the removal, so the removed item's NameID then points at the position
             ' where the following items now begin.
             UpdateAccessoryIndex(Item)
