@@ -46,11 +46,11 @@ Friend Class AccessoryQtyPropertySpecConverter
 
                 Dim val As Double
 
-                ' "4" is accepted and returned as typed, and "-4" parses but fails val >= 0.
-                ' "four" fails to parse and gets the plain numeric message. Zero is accepted.
+                ' "4" is accepted and returned as typed, and "-4" parses but fails val > 0.
+                ' "four" fails to parse and gets the plain numeric message. Zero is refused.
                 If Double.TryParse(value, val) Then
 
-                    If val >= 0 Then
+                    If val > 0 Then
                         Return value
                     Else
                         Throw New ArgumentException("Invalid value. Enter a numeric value greater than zero for " + propspec.Name & ".")
