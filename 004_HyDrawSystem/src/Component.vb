@@ -190,6 +190,7 @@ Public Class Connections
             Return CType(List(index), Connection)
         End Get
         Set(ByVal value As Connection)
+            DetachHandlers(CType(List(index), Connection))
             '重新绑定事件
             AddHandler value.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
             ' The replacing value gets the same nine subscriptions as in Add, so its changes
@@ -239,10 +240,23 @@ Public Class Connections
         For Each obj In List
             'obj 为实例图像
             If obj.Symbol.ShapeID = SymbolNameID Then
+                DetachHandlers(CType(obj, Connection))
                 List.Remove(obj)
                 Exit Sub
             End If
         Next
+    End Sub
+
+    Private Sub DetachHandlers(ByVal Item As Connection)
+        RemoveHandler Item.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
+        RemoveHandler Item.SymbolTypeChanged, AddressOf HandleSymbolTypeChanged
+        RemoveHandler Item.DesignDataValeChanged, AddressOf HandleDesignDataValeChanged
+        RemoveHandler Item.DisplayStateChanged, AddressOf HandleDisplayStateChanged
+        RemoveHandler Item.ItemIDChanged, AddressOf HandleItemIDChanged
+        RemoveHandler Item.ModelDataValeChanged, AddressOf HandleModelDataValueChanged
+        RemoveHandler Item.AccesryModelDataChanged, AddressOf HandleAccessoriesMdoelDataValueChanged
+        RemoveHandler Item.AccesryItemIDChanged, AddressOf HandleAccessoriesItemIDChanged
+        RemoveHandler Item.PhysicalConnectionChanged, AddressOf HandlePhysicalConnectionChanged
     End Sub
 
 #End Region
