@@ -98,6 +98,7 @@ Public Class Components
             Return DirectCast(Me.List(index), Component)
         End Get
         Set(value As Component)
+            DetachHandlers(DirectCast(Me.List(index), Component))
 
             AddHandler value.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
             AddHandler value.SymbolTypeChanged, AddressOf HandleSymbolTypeChanged
@@ -141,9 +142,23 @@ Public Class Components
         For Each comp In Me.List
             If comp.Symbol.ShapeID = SymbolNameID Then
                 Me.List.Remove(comp)
+                DetachHandlers(DirectCast(comp, Component))
                 Return
             End If
         Next
+    End Sub
+    Private Sub DetachHandlers(ByVal Item As Component)
+        If Item Is Nothing Then Return
+        RemoveHandler Item.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
+        RemoveHandler Item.SymbolTypeChanged, AddressOf HandleSymbolTypeChanged
+        RemoveHandler Item.DesignDataValeChanged, AddressOf HandleDesignDataValeChanged
+        RemoveHandler Item.DisplayStateChanged, AddressOf HandleDisplayStateChanged
+        RemoveHandler Item.ItemIDChanged, AddressOf HandleItemIDChanged
+        RemoveHandler Item.AssemblyIDChanged, AddressOf HandleAssemblyIDChanged
+        RemoveHandler Item.ModelDataValeChanged, AddressOf HandleModelDataValueChanged
+        RemoveHandler Item.ModelDataEditValeInvoked, AddressOf HandleModelDataEditValueInvoked
+        RemoveHandler Item.AccesryModelDataChanged, AddressOf HandleAccessoriesMdoelDataValueChanged
+        RemoveHandler Item.AccesryItemIDChanged, AddressOf HandleAccessoriesItemIDChanged
     End Sub
     ''' <summary>
     ''' Every forwarding handler below follows this pattern: a fresh argument object per event,
