@@ -72,9 +72,9 @@ Public Class Connection
         Dim properties As New System.ComponentModel.PropertyDescriptorCollection(Nothing)
         ' Mark2
         ' Create Symbol Descriptor
-        Dim propsSym As Attribute() = New Attribute(0) {}
+        Dim propsSym As Attribute() = New Attribute(1) {}
         propsSym(0) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(System.Drawing.Design.UITypeEditor))
-        propsSym(0) = New TypeConverterAttribute(GetType(SymbolConverter))
+        propsSym(1) = New TypeConverterAttribute(GetType(SymbolConverter))
         ' The symbol group is added without a null check and relies on the constructor having set
         ' PropSymbol.
         Dim SymDesc As SymbolDescriptor = New SymbolDescriptor(PropSymbol, propsSym)
