@@ -12,7 +12,7 @@ Friend Class DisplayPropertySpecConverter
             Dim ps As DisplayPropertySpec = CType(value, DisplayPropertySpec)
             ' The cell shows Visible rather than a name or stored value, so the row reads as the
             ' spec's visibility setting.
-            Return ps.Visible
+            Return ps.Visible.ToString()
         Else
             Return MyBase.ConvertTo(context, culture, value, destType)
         End If
