@@ -580,7 +580,10 @@ Partial Public Class Editproperties
     Public Function SetGridMinHeight() As Integer
         Try
 
-            Dim dpiy As Integer = CInt(Me.CreateGraphics().DpiY)
+            Dim dpiy As Integer
+            Using g As Graphics = Me.CreateGraphics()
+                dpiy = CInt(g.DpiY)
+            End Using
 
             Dim ScaleFactor As Double = Math.Round((dpiy / 96), 2)
             Dim CurGridItem As GridItem = getGridRoot(propgrid.SelectedGridItem)
