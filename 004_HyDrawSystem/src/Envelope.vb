@@ -94,6 +94,7 @@ Public Class Envelopes
         End Get
 
         Set(ByVal Value As Envelope)
+            DetachHandlers(CType(List.Item(index), Envelope))
             ' The same nine subscriptions as Add, so a replacing envelope also has its changes
             ' relayed.
             AddHandler Value.BalloonTypeChanged, New ComponentBase.BalloonTypeChangedEventHandler(AddressOf HandleBalloonTypeChanged)
@@ -141,10 +142,22 @@ Public Class Envelopes
                 ' Removing from the list during a For Each invalidates the enumerator, so the
                 ' loop must exit right after the removal instead of moving on to the next
                 ' item.
+                DetachHandlers(CType(Obj, Envelope))
                 List.Remove(Obj)
                 Return
             End If
         Next
+    End Sub
+    Private Sub DetachHandlers(ByVal Item As Envelope)
+        RemoveHandler Item.BalloonTypeChanged, New ComponentBase.BalloonTypeChangedEventHandler(AddressOf HandleBalloonTypeChanged)
+        RemoveHandler Item.SymbolTypeChanged, New ComponentBase.SymbolTypeChangedEventHandler(AddressOf HandleSymbolTypeChanged)
+        RemoveHandler Item.DesignDataValeChanged, New ComponentBase.DesignDataValeChangedEventHandler(AddressOf HandleDesignDataValeChanged)
+        RemoveHandler Item.DisplayStateChanged, New ComponentBase.DisplayStateChangedEventHandler(AddressOf HandleDisplayStateChanged)
+        RemoveHandler Item.ItemIDChanged, New ComponentBase.ItemIDChangedEventHandler(AddressOf HandleItemIDChanged)
+        RemoveHandler Item.AssemblyIDChanged, New ComponentBase.AssemblyIDChangedEventHandler(AddressOf HandleAssemblyIDChanged)
+        RemoveHandler Item.ModelDataValeChanged, New ComponentBase.ModelDataValeChangedEventHandler(AddressOf HandleModelDataValueChanged)
+        RemoveHandler Item.AccesryModelDataChanged, New ComponentBase.AccesryModelDataChangedEventHandler(AddressOf HandleAccessoriesMdoelDataValueChanged)
+        RemoveHandler Item.AccesryItemIDChanged, New ComponentBase.AccesryItemIDChangedEventHandler(AddressOf HandleAccessoriesItemIDChanged)
     End Sub
     ''' <summary>
     ''' Repackages the envelope's event: the envelope that raised it becomes ObjectChanged, the
