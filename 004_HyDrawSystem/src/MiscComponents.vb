@@ -67,6 +67,7 @@ Public Class MiscComponents
         End Get
 
         Set(value As MiscComponent)
+            DetachHandlers(DirectCast(List.Item(index), MiscComponent))
             ' The incoming component gets the same nine subscriptions as in Add, so a replaced
             ' slot keeps relaying changes.
             AddHandler value.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
@@ -108,11 +109,24 @@ Public Class MiscComponents
             If Item.Symbol.ShapeID = SymbolNameID Then
                 ' Leaving right after Remove is needed, because continuing the For Each over the
                 ' list it has just changed would make the enumerator throw.
+                DetachHandlers(DirectCast(Item, MiscComponent))
                 List.Remove(Item)
                 Exit Sub
             End If
         Next
         Exit Sub
+    End Sub
+
+    Private Sub DetachHandlers(Item As MiscComponent)
+        RemoveHandler Item.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
+        RemoveHandler Item.SymbolTypeChanged, AddressOf HandleSymbolTypeChanged
+        RemoveHandler Item.DesignDataValeChanged, AddressOf HandleDesignDataValeChanged
+        RemoveHandler Item.DisplayStateChanged, AddressOf HandleDisplayStateChanged
+        RemoveHandler Item.ItemIDChanged, AddressOf HandleItemIDChanged
+        RemoveHandler Item.FerruleIDChanged, AddressOf HandleFerruleIDChanged
+        RemoveHandler Item.ModelDataValeChanged, AddressOf HandleModelDataValueChanged
+        RemoveHandler Item.AccesryModelDataChanged, AddressOf HandleAccessoriesMdoelDataValueChanged
+        RemoveHandler Item.AccesryItemIDChanged, AddressOf HandleAccessoriesItemIDChanged
     End Sub
 
 
@@ -377,9 +391,9 @@ Public Class MiscComponent
         Dim pds As PropertyDescriptorCollection = New PropertyDescriptorCollection(Nothing)
         Dim rm As ResManager = New ResManager()
 
-        Dim attrs0(0) As System.Attribute
+        Dim attrs0(1) As System.Attribute
         attrs0(0) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(UITypeEditor))
-        attrs0(0) = New TypeConverterAttribute(GetType(SymbolConverter))
+        attrs0(1) = New TypeConverterAttribute(GetType(SymbolConverter))
         Dim pds0 As SymbolDescriptor
         pds0 = New SymbolDescriptor(Me.PropSymbol, attrs0)
 
