@@ -77,6 +77,7 @@ Public Class Ports
             Return CType(List.Item(index), Port)
         End Get
         Set(ByVal Value As Port)
+            UnhookPort(CType(List.Item(index), Port))
             AddHandler Value.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
             AddHandler Value.SymbolTypeChanged, AddressOf HandleSymbolTypeChanged
             AddHandler Value.DesignDataValeChanged, AddressOf HandleDesignDataValeChanged
@@ -114,10 +115,21 @@ Public Class Ports
         Dim Item
         For Each Item In List
             If Item.Symbol.ShapeID = SymbolNameID Then
+                UnhookPort(CType(Item, Port))
                 List.Remove(Item)
                 Exit For
             End If
         Next
+    End Sub
+    Private Sub UnhookPort(ByVal Item As Port)
+        RemoveHandler Item.BalloonTypeChanged, AddressOf HandleBalloonTypeChanged
+        RemoveHandler Item.SymbolTypeChanged, AddressOf HandleSymbolTypeChanged
+        RemoveHandler Item.DesignDataValeChanged, AddressOf HandleDesignDataValeChanged
+        RemoveHandler Item.DisplayStateChanged, AddressOf HandleDisplayStateChanged
+        RemoveHandler Item.ItemIDChanged, AddressOf HandleItemIDChanged
+        RemoveHandler Item.ModelDataValeChanged, AddressOf HandleModelDataValueChanged
+        RemoveHandler Item.AccesryModelDataChanged, AddressOf HandleAccessoriesMdoelDataValueChanged
+        RemoveHandler Item.AccesryItemIDChanged, AddressOf HandleAccessoriesItemIDChanged
     End Sub
     ''' <summary>
     ''' Each of these handlers turns a port-level notification into a collection-level one. The
@@ -378,9 +390,9 @@ Public Class Port
         ' Reading LinkedDocuments requires PropLinkedData to be non-Nothing. The linked-data entry
         ' is added only when LinkedDocuments is set.
         If PropLinkedData.LinkedDocuments Is Nothing = False Or PropLinkedData.LinkedDocuments Is Nothing = False Then
-            Dim attrs3(0) As Attribute
+            Dim attrs3(1) As Attribute
             attrs3(0) = New System.ComponentModel.EditorAttribute(GetType(HyDrawSystem.BlockEditorButtons).AssemblyQualifiedName, GetType(System.Drawing.Design.UITypeEditor))
-            attrs3(0) = New System.ComponentModel.TypeConverterAttribute(GetType(HyDrawSystem.AccessoriesColConverter))
+            attrs3(1) = New System.ComponentModel.TypeConverterAttribute(GetType(HyDrawSystem.AccessoriesColConverter))
             Properties.Add(New LinkedDataDescriptor(PropLinkedData, attrs3))
         End If
         Return Properties
