@@ -43,6 +43,11 @@ Inherits CollectionBase
             End If
         End Get
         Set(value As PropertySpec)
+            Dim OldProperty As PropertySpec = CType(List(index), PropertySpec)
+            If OldProperty IsNot Nothing Then
+                RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
+                RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
+            End If
             AddHandler value.ValueChanged, AddressOf HandleValueChanged
             AddHandler value.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
             List.Item(index) = value
@@ -68,6 +73,9 @@ Inherits CollectionBase
             InternalName = InternalName.ToUpper
             For Index As Integer = 0 To List.Count - 1
                 If List(Index).InternalName.ToUpper = InternalName Then
+                    Dim OldProperty As PropertySpec = CType(List(Index), PropertySpec)
+                    RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
+                    RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
                     AddHandler value.ValueChanged, AddressOf HandleValueChanged
                     AddHandler value.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
                     List.Item(Index) = value
@@ -128,6 +136,9 @@ Inherits CollectionBase
     Public Sub RemoveProperty(ByVal InternalName As String)
         For Index As Integer = 0 To List.Count - 1
             If List(Index).InternalName = InternalName Then
+                Dim OldProperty As PropertySpec = CType(List(Index), PropertySpec)
+                RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
+                RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
                 List.Remove(List(Index))
                 Exit Sub
             End If
