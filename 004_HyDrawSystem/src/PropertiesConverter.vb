@@ -39,8 +39,8 @@ Friend Class PropertiesConverter
 
     Public Overrides Function ConvertFrom(ByVal context As ITypeDescriptorContext, ByVal culture As CultureInfo, ByVal value As Object) As Object
         If TypeOf value Is String Then
-            ' The text is returned as a string rather than rebuilt into a Properties collection.
-            Return value
+            ' Text cannot be rebuilt into a Properties collection, so the base converter rejects it.
+            Return MyBase.ConvertFrom(context, culture, value)
         Else
             Return MyBase.ConvertFrom(context, culture, value)
         End If
