@@ -151,13 +151,13 @@ Public Class PropertySpec
         Set(ByVal value As EnumDataType)
             intDataType = value
             ' Choosing kBoolean replaces any existing selection list with the ResManager strings
-            ' for the keys Yes and No, makes the list exclusive and clears isShowList directly.
+            ' for the keys Yes and No, makes the list exclusive and sets isShowList directly.
             ' ValueToBoolean later tests against the same No string.
             If value = EnumDataType.kBoolean Then
                 Dim rsManager As ResManager = New ResManager
                 ArrSelectionList = New String() {rsManager.GetString("Yes"), rsManager.GetString("No")}
                 rsManager = Nothing
-                isShowList = False
+                isShowList = True
                 isListExclusive = True
             End If
         End Set
@@ -184,9 +184,8 @@ Public Class PropertySpec
             Return isShowList
         End Get
         Set(ByVal value As Boolean)
-            ' A kBoolean property always gets True here whatever is passed, but a later assignment
-            ' of kBoolean to Datatype clears it again, so the order of these two setters decides
-            ' the result.
+            ' A kBoolean property always gets True here whatever is passed, and a later assignment
+            ' of kBoolean to Datatype sets it True as well.
             If intDataType = EnumDataType.kBoolean Then
                 isShowList = True
             Else
