@@ -72,13 +72,14 @@ Partial Public Class HyDrawObjectsManager
                 Dim MyEntity As Entity = MyTr.GetObject(SymbolID, OpenMode.ForRead)
                 Dim IDObj As New ItemIDUtility(ActiveDWGDocument, ActiveHydrawSystem)
                 Dim maxVal As Integer
-                ' Branching, traced: a valid symbol that is not a none-component symbol gets an ID
-                ' only if it is an envelope. A valid none-component symbol is read as a Component.
+                ' Branching, traced: a valid symbol that is not a none-component symbol gets an
+                ' envelope ID if it is an envelope and is read as a Component otherwise. A valid
+                ' none-component symbol gets no ID.
                 ' A symbol that fails IsValidSymbol gets an ID only if it is an envelope.
                 If SymProp.IsValidSymbol(MyEntity) Then
                     Dim strCompType As String = SymProp.GetComponentType(MyEntity)
-                    If SymProp.IsNoneComponentSymbol(MyEntity) = False Then
-                        If SymProp.IsEnvelope(MyEntity) Then
+                    If SymProp.IsEnvelope(MyEntity) Then
+                        If SymProp.IsNoneComponentSymbol(MyEntity) = False Then
                             Dim MyEnv As New HyDrawSystem.Envelope
                             SymProp.ReadData(MyEntity, MyEnv)
                             ' With GroupByComponentCode set, the item's own ComponentCode replaces
@@ -86,7 +87,7 @@ Partial Public Class HyDrawObjectsManager
                             If DRGSetting.GroupByComponentCode Then strISOPrefix = MyEnv.InternalProperties.Item("ComponentCode").Value
                             ComponentID = IDObj.GetNewItemIDForComponent(MyEnv, True, UpdateEquivalentCompItemID, strISOPrefix, DRGSetting, SymbolID, maxVal)
                         End If
-                    Else
+                    ElseIf SymProp.IsNoneComponentSymbol(MyEntity) = False Then
                         Dim MyComp As New HyDrawSystem.Component
                         SymProp.ReadData(MyEntity, MyComp)
                         ' Exit Function leaves before Commit, so the Using block disposes the
@@ -167,9 +168,9 @@ Partial Public Class HyDrawObjectsManager
                                     ReadDataSuccess = False
                                 End Try
                                 If ReadDataSuccess = True Then
-                                    ' Example: "KEY2A1_X;KEY2B0_Y" splits into two keys. Each key
+                                    ' Example: "KEY673_COMP;KEY688_SEAL" splits into two keys. Each key
                                     ' is cut before its first underscore, upper-cased and stripped
-                                    ' of "KEY", leaving "2A1" and "2B0" to look up.
+                                    ' of "KEY", leaving the decimal handle values "673" and "688".
                                     Dim strHandleArr() As String = strHandle.Split(";")
                                     Dim strErased As Integer = 0
                                     For Each SingleHandle As String In strHandleArr
