@@ -118,10 +118,13 @@ Partial Public Class HyDrawObjectsManager
 
                     tr.Commit()
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
-                    ' Only AutoCAD runtime exceptions are caught. After an abort, the partly
-                    ' filled system is still stored below. Other exception types leave the method
-                    ' before HyDSystemCol is updated.
+                    ' Only AutoCAD runtime exceptions are caught. After an abort, the message is
+                    ' written to the command line and the previous model for the window is kept; a
+                    ' window without one gets the partly filled system below.
+                    ' Other exception types leave the method before HyDSystemCol is updated.
                     tr.Abort()
+                    ActiveDWGDocument.Editor.WriteMessage(vbLf & ex.Message)
+                    If HyDSystemCol.ContainsKey(ActiveDWGDocument.Window.Handle) Then ActiveHydrawSystem = HyDSystemCol(ActiveDWGDocument.Window.Handle) : Exit Sub
                 End Try
             End Using
         End Using
@@ -219,6 +222,8 @@ Partial Public Class HyDrawObjectsManager
                 tr.Commit()
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 tr.Abort()
+                ActiveDWGDocument.Editor.WriteMessage(vbLf & ex.Message)
+                If HyDSystemCol.ContainsKey(ActiveDWGDocument.Window.Handle) Then ActiveHydrawSystem = HyDSystemCol(ActiveDWGDocument.Window.Handle) : Exit Sub
             End Try
         End Using
 
