@@ -257,7 +257,7 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
     ''' The function verifies the Port Envelope Intersection
     ''' </summary>
     Private Function CheckPortEnvelopeIntersection(ByVal EnvelopeLine As Polyline, ByVal oPortBlockRef As BlockReference, ByRef oPosion As Integer) As Boolean
-        Dim SegmentLine As Line
+        Dim SegmentLine As Line = Nothing
         Dim blnSuccess As Boolean = False
         Dim iHandle As IntPtr = New IntPtr(0)
         Dim ip As IntPtr = New IntPtr(0)
@@ -268,6 +268,9 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
         ' Each vertex is paired with the next one. The last vertex is paired with vertex 0, so the
         ' closing segment is tested whether or not the polyline is flagged Closed.
         For ind As Integer = 0 To EnvelopeLine.NumberOfVertices - 1
+            If Not SegmentLine Is Nothing Then
+                SegmentLine.Dispose()
+            End If
             If EnvelopeLine.NumberOfVertices > (ind + 1) Then
                 SegmentLine = New Line(EnvelopeLine.GetPoint3dAt(ind), EnvelopeLine.GetPoint3dAt(ind + 1))
             Else
@@ -322,7 +325,12 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
 
         ' The temporary entity is erased whether or not an intersection was found, so model space
         ' does not keep the test geometry.
-        oPortEntity.Erase()
+        If Not SegmentLine Is Nothing Then
+            SegmentLine.Dispose()
+        End If
+        If Not oPortEntity Is oPortBlockRef Then
+            oPortEntity.Erase()
+        End If
         Return blnSuccess
     End Function
 
@@ -348,8 +356,11 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
                     If TypeOf (oEnt) Is Circle Then
                         ' The clone is moved by BlockTransform, taking it from block coordinates
                         ' to world coordinates, so its position matches the inserted and possibly
-                        ' mirrored port. If there are several circles, each is appended and the
-                        ' last one is returned.
+                        ' mirrored port. If there are several circles, each earlier clone is
+                        ' erased and the last one is returned.
+                        If Not ObjectEnt Is ExternalPort Then
+                            ObjectEnt.Erase()
+                        End If
                         ObjectEnt = oEnt.Clone()
                         ObjectEnt.TransformBy(ExternalPort.BlockTransform)
                         Dim ObjectId As ObjectId = acBlkTblRec.AppendEntity(ObjectEnt)
