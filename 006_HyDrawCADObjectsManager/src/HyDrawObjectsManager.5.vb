@@ -297,8 +297,9 @@ Partial Public Class HyDrawObjectsManager
                 ' The transaction only reads, so committing here just ends it. No drawing data
                 ' is changed.
                 myTrans.Commit()
-            Catch
+            Catch ex As System.Exception
 
+                ActiveDWGDocument.Editor.WriteMessage(vbLf & "Could not read entity " & SymbolID.Handle.ToString() & ": " & ex.Message)
                 ' Any exception abandons the rest of the branch. Because objects are added
                 ' only at the end of a branch, a failure there leaves this entity out of the
                 ' model, although its old entry has already been removed.
