@@ -125,12 +125,13 @@ Partial Public Class HyDrawObjectsManager
                 transaction.Commit()
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 transaction.Abort()
+                Throw
             End Try
         End Using
         ConnectionProperty = Nothing
         SymbolProperty = Nothing
-        ' This notification is raised after every non-empty batch, whether or not any symbol
-        ' was valid or the transaction aborted.
+        ' This notification is raised after every non-empty batch that completes, whether or
+        ' not any symbol was valid.
         RaiseEvent ActiveHyDrawSystemUpdated(Nothing, ActiveDWGDocument)
     End Sub
 
