@@ -88,7 +88,7 @@ Partial Public Class HyDrawObjectsManager
                                         ' branch; every other change uses the case-sensitive
                                         ' containment test against oSymbolHandle below.
                                         If ItemChanged.ToUpper.Contains("SYS") Then
-                                            Dim Quantity As Integer
+                                            Dim Quantity As Integer = GetRowQuantity(mPartListTable, i)
                                             For j As Integer = 0 To mPartListTable.Columns.Count - 1
                                                 Dim oColName As String
                                                 ReadOK = True
@@ -99,10 +99,9 @@ Partial Public Class HyDrawObjectsManager
                                                 End Try
                                                 If ReadOK Then
 
-                                                    ' Columns are scanned left to right, so Quantity is
-                                                    ' known only once a QTY or QUANTITY column has been
-                                                    ' passed; before that it is still 0 when the Area
-                                                    ' product is taken.
+                                                    ' Quantity is read from the row before the column
+                                                    ' scan, so it is known for the Area product whatever
+                                                    ' the column order.
                                                     If oColName.ToUpper = "QTY" Or oColName.ToUpper = "QUANTITY" Then
                                                         Quantity = CType(mPartListTable.Cells(i, j).Value, Integer)
                                                     End If
@@ -346,8 +345,10 @@ Partial Public Class HyDrawObjectsManager
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
         End Try
         ' The current colour is saved only when it differs from the stored one and from the colour
-        ' of cell (0,0); e.g. content index 3, nothing stored, cell (0,0) index 7 saves 3.
-        If Not mCellContent.ContentColor.ColorIndex = CurrColor And Not mPartListTable.Cells(0, 0).Contents.Item(0).ContentColor.ColorIndex = CurrColor Then
+        ' of cell (0,0), and is not the change highlight; e.g. content index 3, nothing stored, cell
+        ' (0,0) index 7 saves 3.
+        Dim Highlight As Color = If(mPartListTable.Cells(0, 0).Contents(0).ContentColor = Color.FromColor(System.Drawing.Color.Red), Color.FromColorIndex(ColorMethod.None, 0), Color.FromColor(System.Drawing.Color.Red))
+        If Not mCellContent.ContentColor.ColorIndex = CurrColor And Not mPartListTable.Cells(0, 0).Contents.Item(0).ContentColor.ColorIndex = CurrColor And Not mCellContent.ContentColor = Highlight Then
             CType(mPartListTable.Cells(RowIndex, ColumnIndex), CellRange).SetCustomData("CellColor", mCellContent.ContentColor.ColorIndex)
         End If
         ' Cell (0,0) sets the highlight: changed cells turn red unless that cell is itself red, in
@@ -358,6 +359,21 @@ Partial Public Class HyDrawObjectsManager
             mCellContent.ContentColor = Color.FromColor(System.Drawing.Color.Red)
         End If
     End Sub
+    Private Shared Function GetRowQuantity(ByVal mPartListTable As Table, ByVal RowIndex As Integer) As Integer
+        For j As Integer = 0 To mPartListTable.Columns.Count - 1
+            Dim oColName As String = ""
+            Dim ReadOK As Boolean = True
+            Try
+                oColName = (CType(mPartListTable.Columns(j), CellRange)).GetCustomData("ColumnName")
+            Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                ReadOK = False
+            End Try
+            If ReadOK AndAlso (oColName.ToUpper = "QTY" Or oColName.ToUpper = "QUANTITY") Then
+                Return CType(mPartListTable.Cells(RowIndex, j).Value, Integer)
+            End If
+        Next
+        Return 0
+    End Function
     ''' <summary>
     ''' Adds the application name to the RegApp table only if it is absent, so repeated calls with
     ''' the same name do nothing after the first.
