@@ -333,7 +333,7 @@ Partial Public Class HyDrawObjectsManager
             oTransaction.Commit()
         Catch
             oTransaction.Abort()
-
+            Throw
         Finally
             oTransaction.Dispose()
 
@@ -450,7 +450,7 @@ Partial Public Class HyDrawObjectsManager
                 End If
 
             Catch
-
+                Throw
             End Try
         Else
             ' Remove Item ID From accessories
