@@ -263,7 +263,7 @@ Partial Public Class HyDrawObjectsManager
 
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
-
+            ActiveDWGDocument.Editor.WriteMessage(vbLf & "Could not read entity " & oEntity.Handle.ToString() & ": " & ex.Message)
         End Try
 
     End Sub
@@ -278,8 +278,8 @@ Partial Public Class HyDrawObjectsManager
     Public Sub ReadSymbolProperties(ByVal symbolId As ObjectId, ByVal SymbolProp As SymbolProperty, ByVal ConnectionPorp As ConnectionProperties)
         Using oTrns As Transaction = ActiveDWGDocument.Database.TransactionManager.StartTransaction
             Try
-                ' The object is opened ForWrite, not ForRead as in GetEntityFromHandle.
-                Dim oEntity As Entity = CType(oTrns.GetObject(symbolId, OpenMode.ForWrite), Entity)
+                ' The object is opened ForRead, as in GetEntityFromHandle.
+                Dim oEntity As Entity = CType(oTrns.GetObject(symbolId, OpenMode.ForRead), Entity)
                 Dim ComponentType As String
                 If SymbolProp.IsValidSymbol(oEntity) Then
 
@@ -312,6 +312,7 @@ Partial Public Class HyDrawObjectsManager
 
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                 oTrns.Abort()
+                Throw
             End Try
         End Using
     End Sub
