@@ -36,10 +36,11 @@ Public Class clsERPInterface
         If oConfig.ERPIsOnline = True Then
             If Not oConfig.ERPPath = String.Empty Then
                 ValidateUser.SetResourceManager(oResManager)
-                Dim oValidateUser As ValidateUser = New ValidateUser
-                If oValidateUser.ShowDialog() <> Windows.Forms.DialogResult.OK Then
-                    Exit Sub
-                End If
+                Using oValidateUser As ValidateUser = New ValidateUser
+                    If oValidateUser.ShowDialog() <> Windows.Forms.DialogResult.OK Then
+                        Exit Sub
+                    End If
+                End Using
             Else
                 MsgBox(oResManager.GetString("ServiceURLIsNotDefinedForOnlineERP"), , HyDrawMsgCaption)
                 Exit Sub
@@ -100,10 +101,12 @@ Public Class clsERPInterface
                             ' SavePropertiesProperties. The writeback therefore uses whatever the
                             ' collections hold once the dialog closes.
                             oFetchFromUltimo = New FetchFromERP(HyDrSystem, IncludeComponents, IncludeComponentAccessories, IncludeSystemAccessories, IncludeSubChildItem, IncludeSubChildItemAcc)
-                            If oFetchFromUltimo.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                                SavePropertiesProperties(HyDrSystem, acDoc, IncludeComponents, IncludeComponentAccessories, IncludeSystemAccessories)
-                                Exit Sub
-                            End If
+                            Using oFetchFromUltimo
+                                If oFetchFromUltimo.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                                    SavePropertiesProperties(HyDrSystem, acDoc, IncludeComponents, IncludeComponentAccessories, IncludeSystemAccessories)
+                                    Exit Sub
+                                End If
+                            End Using
                         End If
                     End If
                 End If
@@ -320,11 +323,11 @@ Public Class clsERPInterface
                 ' When ERPSearchUsingModelCode is False, the key is PartNumber; when it is True,
                 ' the key is ModelCode. CompoModelExists and AcceryModelExists use the same rule.
                 If oConfig.ERPSearchUsingModelCode = False Then
-                    If oAcce.ModelData("PartNumber").Value = String.Empty Then
+                    If oAcce.ModelData("PartNumber") Is Nothing OrElse oAcce.ModelData("PartNumber").Value = String.Empty Then
                         HyDrSystem.Accessories.RemoveItem(oAcce)
                     End If
                 Else
-                    If oAcce.ModelData("ModelCode").Value = String.Empty Then
+                    If oAcce.ModelData("ModelCode") Is Nothing OrElse oAcce.ModelData("ModelCode").Value = String.Empty Then
                         HyDrSystem.Accessories.RemoveItem(oAcce)
                     End If
                 End If
