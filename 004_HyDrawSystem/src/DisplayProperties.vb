@@ -40,6 +40,7 @@ Public Class DisplayProperties
         Set(ByVal value As DisplayPropertySpec)
             For iLoop As Integer = 0 To List.Count - 1
                 If List(iLoop).InternalName = InternalName Then
+                    RemoveHandler DirectCast(List(iLoop), DisplayPropertySpec).DisplayStateChanged, AddressOf Me.HandleDisplayStateChanged
                     AddHandler value.DisplayStateChanged, AddressOf Me.HandleDisplayStateChanged
                     List(iLoop) = value
                 End If
@@ -60,6 +61,7 @@ Public Class DisplayProperties
             End If
         End Get
         Set(ByVal value As DisplayPropertySpec)
+            RemoveHandler DirectCast(List(index), DisplayPropertySpec).DisplayStateChanged, AddressOf Me.HandleDisplayStateChanged
             AddHandler value.DisplayStateChanged, AddressOf Me.HandleDisplayStateChanged
             List(index) = value
         End Set
