@@ -61,8 +61,12 @@ Public Class NetListTests
     <Fact>
     Public Sub CreateNetList_TracesNetsAndFlagsFreePorts()
         Dim doc As Document = Open(ExampleDrawing)
-        Dim nets As NetLists = New CNetList().CreateNetList(Selection(doc, &H3E))
+        Dim ids As ObjectIdCollection = Selection(doc, &H3E)
+        Dim nets As NetLists = New CNetList().CreateNetList(ids)
         Assert.Equal({"NET-1: P1-P, V1-P, G1-G", "NET-2: V1-A, C1-A", "NET-3: V1-T, T1-T"}, NetTexts(nets))
+        Assert.Equal({"45,-2", "75,-2"}, ErrorDots(doc).OrderBy(Function(s) s).ToArray())
+        ' Building again, as Recreate does, replaces the dots of the first build.
+        Call New CNetList().CreateNetList(ids)
         Assert.Equal({"45,-2", "75,-2"}, ErrorDots(doc).OrderBy(Function(s) s).ToArray())
     End Sub
 
@@ -85,12 +89,12 @@ Public Class NetListTests
         Assert.Equal(CNetList.NetListErrorID.MissingItemID, ex.ErrorID)
     End Sub
 
-    ''' <summary>Builds the nets, names the first SUPPLY at 210 bar as OK does, and saves the drawing.</summary>
-    Private Function SaveNamedNets() As String
+    ''' <summary>Builds the nets, names the first (SUPPLY) at 210 bar as OK does, and saves the drawing.</summary>
+    Private Function SaveNamedNets(Optional ByVal FirstName As String = "SUPPLY") As String
         Dim doc As Document = Open(ExampleDrawing)
         Dim builder As New CNetList()
         Dim nets As NetLists = builder.CreateNetList(Selection(doc, &H3E))
-        nets(0).NetName = "SUPPLY"
+        nets(0).NetName = FirstName
         nets(0).NetPressure = "210"
         nets(0).NetUnit = "bar"
         builder.SaveNetInfoInDrawing()
@@ -108,6 +112,12 @@ Public Class NetListTests
         Assert.Equal("210", nets("SUPPLY").NetPressure)
         Assert.Equal("bar", nets("SUPPLY").NetUnit)
         Assert.DoesNotContain(nets.Cast(Of NetList)(), Function(n) n.ErrorInNet)
+    End Sub
+
+    <Fact>
+    Public Sub NetNameWithMarkupCharacters_IsReadBack()
+        Dim nets As NetLists = New CNetList().ReadNetList(Selection(Open(SaveNamedNets("P&T <1>")), &H3E))
+        Assert.Equal("P&T <1>: P1-P, G1-G, V1-P", NetTexts(nets)(0))
     End Sub
 
     <Fact>
