@@ -8,13 +8,13 @@ Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.GraphicsInterface
 Imports HyDrawCAD.DesignTools
-Imports HyDrawUtility
-Imports HyDrawCAD.InsertSymbol
+Imports HyDrawCAD2020_Utility
+Imports HyDrawCAD_InsertSymbol
 Imports HyDrawSystem
 
 Imports System.ComponentModel
 Imports System
-Imports HyDrawCAD.Connections
+Imports HyDrawCAD_Connections
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.Internal
 Imports Autodesk.AutoCAD.Internal.DatabaseServices
