@@ -424,7 +424,7 @@ Partial Public Class HyDrawObjectsManager
         If IncludinPartList Then
             Dim sPrefix As String = String.Empty
             If DREGsetting.NamingStyle = Settings.EnumNamingStyle.ISONamingStyle Then sPrefix = CUtility.GetISOPrefix(ActiveDWGDocument)
-            ' No transaction is opened on this path, and any exception is swallowed silently.
+            ' No transaction is opened on this path, and any exception is passed on to the caller.
             Try
                 Dim ItemIDNumber As Integer
                 Dim ItemIDUtility As New ItemIDUtility(ActiveDWGDocument, ActiveHydrawSystem)

@@ -84,7 +84,7 @@ Partial Public Class HyDrawObjectsManager
                                         If IsErased.ToUpper = "TRUE" Then
                                             Continue For
                                         End If
-                                        ' Any ItemChanged containing "SYS" takes the subsystem
+                                        ' Any ItemChanged containing "SYS" takes the system-accessory
                                         ' branch; every other change uses the case-sensitive
                                         ' containment test against oSymbolHandle below.
                                         If ItemChanged.ToUpper.Contains("SYS") Then

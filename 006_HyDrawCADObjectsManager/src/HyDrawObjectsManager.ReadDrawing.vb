@@ -94,7 +94,7 @@ Partial Public Class HyDrawObjectsManager
                     aFiletListEnv.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
                     Dim oHYDSymbolEnvFilter As New SelectionFilter(aFiletListEnv)
 
-                    ' Environment entities are read only after every symbol entity has been read.
+                    ' Envelope entities are read only after every symbol entity has been read.
                     ' They are filtered by a second extended data application name and added to
                     ' the same system.
                     oHYDSymbolSelectionRes = oEditor.SelectAll(oHYDSymbolEnvFilter)
@@ -112,7 +112,7 @@ Partial Public Class HyDrawObjectsManager
                         Next
                     End If
 
-                    ' System-level accessories are read last, once every symbol and environment
+                    ' System-level accessories are read last, once every symbol and envelope
                     ' entity is in the model.
                     oSymbolProps.ReadSystemAccessory(ActiveHydrawSystem)
 
@@ -198,7 +198,7 @@ Partial Public Class HyDrawObjectsManager
                 aFiletListEnv.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
                 Dim oHYDSymbolEnvFilter As New SelectionFilter(aFiletListEnv)
 
-                ' This is the second pass, over entities tagged with the environment application
+                ' This is the second pass, over entities tagged with the envelope application
                 ' name, after all symbols have been read.
                 oHYDSymbolSelectionRes = oEditor.SelectAll(oHYDSymbolEnvFilter)
                 oHYDSymbolSSet = oHYDSymbolSelectionRes.Value
