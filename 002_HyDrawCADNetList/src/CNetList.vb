@@ -190,10 +190,10 @@ Partial Public Class CNetList
                 End If
                 For Each objid As ObjectId In TerminatorsID
                     Dim tempbl As BlockReference = trans.GetObject(objid, OpenMode.ForRead)
-                    Dim FryAx As IntPtr = IntPtr.Zero
+                    Dim GraphicsMarker As IntPtr = IntPtr.Zero
                     ' IntersectWith appends to ptcol, so a single point found against any
                     ' terminator makes the port count as connected and ends the search.
-                    tempbl.IntersectWith(acCirc, Intersect.OnBothOperands, ptcol, FryAx, FryAx)
+                    tempbl.IntersectWith(acCirc, Intersect.OnBothOperands, ptcol, GraphicsMarker, GraphicsMarker)
                     If ptcol.Count > 0 Then
                         IsConnected = True
                         Exit For
@@ -649,9 +649,9 @@ Partial Public Class CNetList
     Private Function GetSymbolPortName(DuplicateConnectionsCol As Collection) As String
         Dim Symbolstr As String = String.Empty
         For i As Integer = 1 To DuplicateConnectionsCol.Count
-            Dim tempStrAsr() As String = DuplicateConnectionsCol(i).ToString.Split("&")
-            Dim sym As String = GetItmID(tempStrAsr(0))
-            Dim port As String = GetPortName(tempStrAsr(1))
+            Dim SymbolAndPort() As String = DuplicateConnectionsCol(i).ToString.Split("&")
+            Dim sym As String = GetItmID(SymbolAndPort(0))
+            Dim port As String = GetPortName(SymbolAndPort(1))
             If i > 1 Then
                 Symbolstr = Symbolstr & " , " & sym & "-" & port
             Else
@@ -706,9 +706,9 @@ Partial Public Class CNetList
         Dim itemY As Integer
         Dim tempCol As New Collection
         Dim duplicateItemID As New Collection
-        For Each sybTemp As Entity In varSymbols
-            If oSymbolproperty.IsValidSymbol(sybTemp) And oSymbolproperty.IsNoneComponentSymbol(sybTemp) = False Then
-                Dim symItemID As String = oSymbolproperty.GetItemID(sybTemp.ObjectId)
+        For Each SymbolEntity As Entity In varSymbols
+            If oSymbolproperty.IsValidSymbol(SymbolEntity) And oSymbolproperty.IsNoneComponentSymbol(SymbolEntity) = False Then
+                Dim symItemID As String = oSymbolproperty.GetItemID(SymbolEntity.ObjectId)
                 If symItemID = String.Empty Then
                     errItemCount = errItemCount + 1
                 Else
@@ -1813,9 +1813,9 @@ continueOnNextNode_:
     ''' </summary>
     Private Function GetSymbolPortNetNameFromPopulatedNetLists(ByVal oEntity As BlockReference, ByVal PortID As String) As String
         For Each oNetLst As NetList In mvarNetLists
-            For Each NellElt As NetElement In oNetLst
-                If NellElt.ShapeName = oEntity.Name And NellElt.ComponentHandle = oEntity.Handle.ToString() Then
-                    If NellElt.PortID = CDbl(PortID) Then
+            For Each NetElementItem As NetElement In oNetLst
+                If NetElementItem.ShapeName = oEntity.Name And NetElementItem.ComponentHandle = oEntity.Handle.ToString() Then
+                    If NetElementItem.PortID = CDbl(PortID) Then
                         Return oNetLst.NetName
                     End If
 
@@ -2027,16 +2027,16 @@ continueOnNextNode_:
     Public Function CheckforUnconnectedNetList() As Collection
         Dim oSymbolEntity As Autodesk.AutoCAD.DatabaseServices.Entity
         Dim oItemcode As String = String.Empty
-        Dim UnCordd As New Collection
+        Dim UnconnectedItemIDs As New Collection
 
         For Each oSymbolEntity In varSymbols
             oItemcode = String.Empty
             If CheckforUnconnectedNet(oSymbolEntity, oItemcode) = False Then
-                UnCordd.Add(oItemcode)
+                UnconnectedItemIDs.Add(oItemcode)
             End If
 
         Next
-        Return UnCordd
+        Return UnconnectedItemIDs
 
     End Function
 
@@ -2404,7 +2404,7 @@ continueOnNextNode_:
     Private Sub GetConnectedLines(Oline As Connection, ByRef ConnectedLinesColl As ObjectIdCollection)
         Dim ToConnColl As ObjectIdCollection
         Dim FromConnColl As ObjectIdCollection
-        Dim toline, formlin As ObjectId
+        Dim toline, FromLine As ObjectId
         If ConnectedLinesColl.Contains(Oline.ObjectId) = False Then
             ConnectedLinesColl.Add(Oline.ObjectId)
             ToConnColl = Oline.ToConnectsId
@@ -2416,8 +2416,8 @@ continueOnNextNode_:
                 Next
             End If
             If FromConnColl.Count > 0 Then
-                For Each formlin In FromConnColl
-                    GetConnectedLines(oConnections.Item(formlin), ConnectedLinesColl)
+                For Each FromLine In FromConnColl
+                    GetConnectedLines(oConnections.Item(FromLine), ConnectedLinesColl)
                 Next
             End If
             If Oline.isStartContsToConnection Then
@@ -2782,28 +2782,28 @@ continueOnNextNode_:
                                 obline = acTrans.GetObject(oConn.ObjectId, OpenMode.ForRead)
                                 If obline.ObjectId.Handle.ToString = obj.ComponentHandle Then
                                     Try
-                                        Dim oClspConnNn As New HyDrawSystem.Connection
-                                        oExtConn.ReadData(obline, oClspConnNn)
+                                        Dim oLineConnection As New HyDrawSystem.Connection
+                                        oExtConn.ReadData(obline, oLineConnection)
                                         Dim S As Double = 1E+14
-                                        If Not oClspConnNn Is Nothing Then
-                                            If Not oClspConnNn.ModelData Is Nothing AndAlso Not CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure") Is Nothing Then
-                                                If Not CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure").Value = String.Empty Then
-                                                    S = CDbl(CStr(CType(oClspConnNn.ModelData, HyDrawSystem.Properties)("RatedPressure").Value))
+                                        If Not oLineConnection Is Nothing Then
+                                            If Not oLineConnection.ModelData Is Nothing AndAlso Not CType(oLineConnection.ModelData, HyDrawSystem.Properties)("RatedPressure") Is Nothing Then
+                                                If Not CType(oLineConnection.ModelData, HyDrawSystem.Properties)("RatedPressure").Value = String.Empty Then
+                                                    S = CDbl(CStr(CType(oLineConnection.ModelData, HyDrawSystem.Properties)("RatedPressure").Value))
                                                 End If
                                             End If
 
                                             Dim M As Double
-                                            If Not oClspConnNn.DesignData Is Nothing Then
+                                            If Not oLineConnection.DesignData Is Nothing Then
                                                 If Not Netitm.NetPressure = String.Empty Then
                                                     M = CDbl(Netitm.NetPressure)
                                                 End If
                                             End If
 
                                             If M <= S Then
-                                                If Not oClspConnNn.DesignData Is Nothing Then
-                                                    If Not CType(oClspConnNn.DesignData, HyDrawSystem.Properties)("DesignPressure") Is Nothing Then
-                                                        CType(oClspConnNn.DesignData, HyDrawSystem.Properties)("DesignPressure").Value = Netitm.NetPressure
-                                                        oSymbolproperty.UpadateDesignPropertyValue(obline, CType(oClspConnNn.DesignData, HyDrawSystem.Properties)("DesignPressure"))
+                                                If Not oLineConnection.DesignData Is Nothing Then
+                                                    If Not CType(oLineConnection.DesignData, HyDrawSystem.Properties)("DesignPressure") Is Nothing Then
+                                                        CType(oLineConnection.DesignData, HyDrawSystem.Properties)("DesignPressure").Value = Netitm.NetPressure
+                                                        oSymbolproperty.UpadateDesignPropertyValue(obline, CType(oLineConnection.DesignData, HyDrawSystem.Properties)("DesignPressure"))
                                                     End If
                                                 End If
                                             End If

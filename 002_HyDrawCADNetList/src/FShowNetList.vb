@@ -27,7 +27,7 @@ Public Class FShowNetList
     ''' Stop flag for the blinking loop in BackgroundWorker1_DoWork. That loop reads this flag and
     ''' does not check CancellationPending, so setting it True is what ends the blinking.
     ''' </summary>
-    Dim Logviewd As Boolean = False      'This var used in Backgroundwroker1
+    Dim StopBlinking As Boolean = False      'This var used in Backgroundwroker1
     ''' <summary>
     ''' Set True when the user asks for the nets to be rebuilt with the Recreate button.
     ''' </summary>
@@ -354,15 +354,15 @@ Public Class FShowNetList
     ''' </summary>
     Private Sub cmdClearDots_Click(sender As System.Object, e As System.EventArgs) Handles cmdClearDots.Click
         ' CancelAsync alone does not stop the loop, since DoWork never reads CancellationPending.
-        ' The Logviewd flag set next is what ends it.
+        ' The StopBlinking flag set next is what ends it.
         BackgroundWorker1.CancelAsync()
-        Logviewd = True
+        StopBlinking = True
         If ClearErrorDots() Then cmdClearDots.Enabled = False
         cmdClearDots.BackColor = SystemColors.Control
         cmdClearDots.UseVisualStyleBackColor = True
         cmdClearDots.ForeColor = SystemColors.ControlText
         ' The flag is cleared again so a later run of the worker can blink.
-        Logviewd = False
+        StopBlinking = False
     End Sub
 
     ''' <summary>
@@ -471,16 +471,16 @@ Public Class FShowNetList
         If rb1 Is Nothing Then
             Return String.Empty
         Else
-            Dim tyvlNetinfo As TypedValue
+            Dim NetInfoValue As TypedValue
             Dim rbitem As ResultBufferEnumerator
             rbitem = rb1.GetEnumerator
             While rbitem.MoveNext
-                tyvlNetinfo = rbitem.Current
+                NetInfoValue = rbitem.Current
                 Try
                     ' Items of other type codes are skipped. The first matching string ends the
                     ' search.
-                    If tyvlNetinfo.TypeCode = 1000 Then
-                        Return tyvlNetinfo.Value
+                    If NetInfoValue.TypeCode = 1000 Then
+                        Return NetInfoValue.Value
                     End If
                 Catch ex As Exception
 
@@ -601,7 +601,7 @@ Public Class FShowNetList
     ''' </summary>
     Private Sub GetLinkedEntities(ByVal acTrans As Transaction, ByVal acEntity As Object, ByRef EntitiesID As ObjectIdCollection, ByRef LnkedEntitiesID As ObjectIdCollection)
         ' Endpoints count as touching when they lie within 0.001 of each other.
-        Dim aCtolerance As New Tolerance(0.001, 0.001)
+        Dim PointTolerance As New Tolerance(0.001, 0.001)
         Dim acENtity1 As Entity
         Dim acObjID As ObjectId
         For Each acObjID In EntitiesID
@@ -610,8 +610,8 @@ Public Class FShowNetList
                 Dim acLine As Line = CType(acENtity1, Line)
                 ' acEntity is typed Object, so StartPoint and EndPoint are resolved at run time.
                 ' Any entity exposing both can start a search.
-                If acLine.StartPoint.IsEqualTo(acEntity.StartPoint, aCtolerance) Or acLine.StartPoint.IsEqualTo(acEntity.EndPoint, aCtolerance) _
-                Or acLine.EndPoint.IsEqualTo(acEntity.StartPoint, aCtolerance) Or acLine.EndPoint.IsEqualTo(acEntity.EndPoint, aCtolerance) Then
+                If acLine.StartPoint.IsEqualTo(acEntity.StartPoint, PointTolerance) Or acLine.StartPoint.IsEqualTo(acEntity.EndPoint, PointTolerance) _
+                Or acLine.EndPoint.IsEqualTo(acEntity.StartPoint, PointTolerance) Or acLine.EndPoint.IsEqualTo(acEntity.EndPoint, PointTolerance) Then
                     LnkedEntitiesID.Add(acObjID)
                     EntitiesID.Remove(acObjID)
                     ' The match is removed from EntitiesID before recursing, so an entity is never
@@ -620,8 +620,8 @@ Public Class FShowNetList
                 End If
             ElseIf TypeOf acENtity1 Is Arc Then
                 Dim acArc As Arc = CType(acENtity1, Arc)
-                If acArc.StartPoint.IsEqualTo(acEntity.StartPoint, aCtolerance) Or acArc.StartPoint.IsEqualTo(acEntity.EndPoint, aCtolerance) Or acArc.EndPoint.IsEqualTo(acEntity.StartPoint, aCtolerance) _
-                                Or acArc.EndPoint.IsEqualTo(acEntity.EndPoint, aCtolerance) Then
+                If acArc.StartPoint.IsEqualTo(acEntity.StartPoint, PointTolerance) Or acArc.StartPoint.IsEqualTo(acEntity.EndPoint, PointTolerance) Or acArc.EndPoint.IsEqualTo(acEntity.StartPoint, PointTolerance) _
+                                Or acArc.EndPoint.IsEqualTo(acEntity.EndPoint, PointTolerance) Then
                     LnkedEntitiesID.Add(acObjID)
                     EntitiesID.Remove(acObjID)
                     GetLinkedEntities(acTrans, acArc, EntitiesID, LnkedEntitiesID)
@@ -713,7 +713,7 @@ Public Class FShowNetList
 
     ''' <summary>
     ''' Blinks the Clear Error Flags button by swapping its colour every 0.8 seconds in a busy loop.
-    ''' It stops when Logviewd becomes True or after the sixth switch to the highlight colour, which
+    ''' It stops when StopBlinking becomes True or after the sixth switch to the highlight colour, which
     ''' leaves the button highlighted.
     ''' </summary>
     Private Sub BackgroundWorker1_DoWork(sender As System.Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
@@ -721,7 +721,7 @@ Public Class FShowNetList
         Dim B As Integer = 0
         ' B counts switches to the highlight colour. With B starting at 0, the loop ends once B
         ' reaches 6.
-        While Logviewd = False And B <= 5
+        While StopBlinking = False And B <= 5
             ' Whole-second values of the time of day are compared, so a swap happens once more
             ' than 0.8 s has passed since the last swap.
             If (Now.TimeOfDay.TotalSeconds - StartTime.TotalSeconds) > 0.8 Then
