@@ -139,38 +139,38 @@ Public Class SymbolPreview
         Try
             blkTableObjID = ObjID
             Dim Edtr As Editor = Application.DocumentManager.MdiActiveDocument.Editor
-            Dim osPRes As PromptResult = Nothing
+            Dim DragResult As PromptResult = Nothing
 
             Do
                 ' Sampler has already applied the chosen keyword's effect before Drag returns
                 ' here with that keyword as its StringResult.
-                osPRes = Edtr.Drag(Me)
+                DragResult = Edtr.Drag(Me)
 
                 'check flag of the prompt status, if prompt status is OK return,
                 'if nothing was entered exit the funtion
-                If osPRes.Status = PromptStatus.OK Then
+                If DragResult.Status = PromptStatus.OK Then
                     Return True
                 End If
-                If osPRes.Status = PromptStatus.None Then
+                If DragResult.Status = PromptStatus.None Then
                     Exit Do
                 End If
 
                 ' Restarts the drag as long as the result is the localized Rotate or Flip
                 ' keyword. Each restart keeps the jig's fields, so rotations and flips made so
                 ' far stay in the preview.
-                Do While osPRes.StringResult.ToUpper = oResManager.GetString("Rotate").ToUpper() Or osPRes.StringResult.ToUpper = oResManager.GetString("Flip").ToUpper()
-                    osPRes = Nothing
-                    osPRes = Edtr.Drag(Me)
-                    If osPRes.Status = PromptStatus.OK Then
+                Do While DragResult.StringResult.ToUpper = oResManager.GetString("Rotate").ToUpper() Or DragResult.StringResult.ToUpper = oResManager.GetString("Flip").ToUpper()
+                    DragResult = Nothing
+                    DragResult = Edtr.Drag(Me)
+                    If DragResult.Status = PromptStatus.OK Then
                         Return True
                     End If
-                    If osPRes.Status = PromptStatus.None Then
+                    If DragResult.Status = PromptStatus.None Then
                         ' Exits only the inner loop. Because the status is None rather than
                         ' OK, the outer loop also ends and the function returns False.
                         Exit Do
                     End If
                 Loop
-            Loop While osPRes.Status = PromptStatus.OK
+            Loop While DragResult.Status = PromptStatus.OK
 
         Catch
         End Try
@@ -184,15 +184,15 @@ Public Class SymbolPreview
     Public Function GetStringFromUser() As String
         Dim oEdtr As Editor
         Dim oPrmptDblOpt As PromptDoubleOptions
-        Dim oPromptDREs As PromptDoubleResult
+        Dim oPromptDoubleResult As PromptDoubleResult
 
         oEdtr = Application.DocumentManager.MdiActiveDocument.Editor
         oPrmptDblOpt = New PromptDoubleOptions(vbLf & "Enter Angle: ")
-        oPromptDREs = oEdtr.GetDouble(oPrmptDblOpt)
-        If oPromptDREs.Status <> PromptStatus.OK Then
+        oPromptDoubleResult = oEdtr.GetDouble(oPrmptDblOpt)
+        If oPromptDoubleResult.Status <> PromptStatus.OK Then
             Return String.Empty
         End If
-        Return oPromptDREs.Value
+        Return oPromptDoubleResult.Value
 
 
     End Function
@@ -240,12 +240,12 @@ Public Class SymbolPreview
                     ' default.
                     If (oPtRes.StringResult.Trim.ToUpper = oResManager.GetString("Rotate").ToUpper) Then
                         Dim Edtr As Editor = Application.DocumentManager.MdiActiveDocument.Editor
-                        Dim Pkop As New PromptKeywordOptions("")
-                        Pkop.Keywords.Add(oResManager.GetString("Left"))
-                        Pkop.Keywords.Add(oResManager.GetString("Right"))
-                        Pkop.Keywords.Default = oResManager.GetString("Left")
+                        Dim KeywordPrompt As New PromptKeywordOptions("")
+                        KeywordPrompt.Keywords.Add(oResManager.GetString("Left"))
+                        KeywordPrompt.Keywords.Add(oResManager.GetString("Right"))
+                        KeywordPrompt.Keywords.Default = oResManager.GetString("Left")
 
-                        Dim getResult As PromptResult = Edtr.GetKeywords(Pkop)
+                        Dim getResult As PromptResult = Edtr.GetKeywords(KeywordPrompt)
                         If getResult.StringResult.ToUpper = oResManager.GetString("Left").ToUpper Then
                             ' Left is +90° and Right is −90°. oAng is declared inside Sampler,
                             ' so it starts at 0 on each call, and an answer matching neither
@@ -269,12 +269,12 @@ Public Class SymbolPreview
                     ' over the drag but are never undone.
                     If oPtRes.StringResult.ToUpper = oResManager.GetString("Flip").ToUpper Then
                         Dim Edtr As Editor = Application.DocumentManager.MdiActiveDocument.Editor
-                        Dim Pkop As New PromptKeywordOptions("")
-                        Pkop.Keywords.Add(oResManager.GetString("Horizontal"))
-                        Pkop.Keywords.Add(oResManager.GetString("Vertical"))
-                        Pkop.Keywords.Default = oResManager.GetString("Horizontal")
+                        Dim KeywordPrompt As New PromptKeywordOptions("")
+                        KeywordPrompt.Keywords.Add(oResManager.GetString("Horizontal"))
+                        KeywordPrompt.Keywords.Add(oResManager.GetString("Vertical"))
+                        KeywordPrompt.Keywords.Default = oResManager.GetString("Horizontal")
 
-                        Dim getResult As PromptResult = Edtr.GetKeywords(Pkop)
+                        Dim getResult As PromptResult = Edtr.GetKeywords(KeywordPrompt)
                         If getResult.StringResult.ToUpper = oResManager.GetString("Vertical").ToUpper Then
                             FlipVertical = True
                             FlipOrRotateDone = True
@@ -347,12 +347,12 @@ Public Class SymbolPreview
             End If
 
 
-            Dim obit1 As Point3d
+            Dim SavedPosition As Point3d
             ' Mirrors across a vertical line through the current extents' centre X. It then
             ' restores the saved position so the symbol stays anchored at the cursor.
             ' flipSymbol then adjusts the definition's text for the horizontal mirror.
             If FlipHorz = True Then
-                obit1 = BR.Position
+                SavedPosition = BR.Position
                 PointMax = BR.GeometricExtents.MaxPoint
                 PointMin = BR.GeometricExtents.MinPoint
                 Dim ReflectP1 As Point3d = New Point3d(PointMin.X + ((PointMax.X - PointMin.X) / 2), PointMax.Y, 0) 'Top
@@ -360,7 +360,7 @@ Public Class SymbolPreview
                 Dim Refline As New Line3d(ReflectP1, ReflectP2)
                 BR.TransformBy(Matrix3d.Mirroring(Refline))
                 flipSymbol(BR, True)
-                BR.Position = obit1
+                BR.Position = SavedPosition
             End If
             ' Mirrors across a horizontal line through the centre Y of the best-fit extents.
             ' For example, Y extents 0–4 give the line y = 2. The position is then restored
@@ -413,10 +413,10 @@ Public Class SymbolPreview
                     Dim dbText As DBText = dbGeo
                     Using oRb As ResultBuffer = dbText.XData
                     If (Not (oRb Is Nothing)) Then
-                        Dim rbeAD As ResultBufferEnumerator
-                        rbeAD = oRb.GetEnumerator()
-                        While (rbeAD.MoveNext())
-                            Dim oTv As TypedValue = rbeAD.Current
+                        Dim XDataEnumerator As ResultBufferEnumerator
+                        XDataEnumerator = oRb.GetEnumerator()
+                        While (XDataEnumerator.MoveNext())
+                            Dim oTv As TypedValue = XDataEnumerator.Current
                             ' Group code 1001 marks a registered application name inside
                             ' extended data, so only those names are tested.
                             If ((oTv.TypeCode = 1001)) Then
@@ -478,14 +478,14 @@ Public Class SymbolPreview
             Dim PointMax As Point3d = blkRef.GeometryExtentsBestFit.MaxPoint
             Dim PointMin As Point3d = blkRef.GeometryExtentsBestFit.MinPoint
             RotationCenter = New Point3d(PointMin.X + ((PointMax.X - PointMin.X) / 2), PointMin.Y + ((PointMax.Y - PointMin.Y) / 2), 0)
-            Dim ReflctR As Matrix3d
+            Dim MirrorMatrix As Matrix3d
 
             'Perform Mirror transformations
             blockDef.UpgradeOpen()
             If FlipHorizontal = True Then
-                ReflctR = Matrix3d.Mirroring(New Line3d(New Point3d(), New Point3d(0, 1, 0)))
+                MirrorMatrix = Matrix3d.Mirroring(New Line3d(New Point3d(), New Point3d(0, 1, 0)))
             Else
-                ReflctR = Matrix3d.Mirroring(New Line3d(New Point3d(), New Point3d(1, 0, 0)))
+                MirrorMatrix = Matrix3d.Mirroring(New Line3d(New Point3d(), New Point3d(1, 0, 0)))
             End If
 
 
@@ -524,24 +524,24 @@ Public Class SymbolPreview
                             Dim collObjIDAsg As New Collection
                             Dim com As AttributeCollection = PortBr.AttributeCollection
                             For Each objID As ObjectId In com
-                                Dim BLAR As AttributeReference = trans.GetObject(objID, OpenMode.ForWrite)
-                                If BLAR.TextString.Trim <> String.Empty Then
+                                Dim AttRef As AttributeReference = trans.GetObject(objID, OpenMode.ForWrite)
+                                If AttRef.TextString.Trim <> String.Empty Then
 
                                     ' Extents are captured before the flag is set so the
                                     ' attribute can be moved back to the same box centre
                                     ' afterwards.
-                                    Dim bAX As Extents3d = BLAR.GeometricExtents
+                                    Dim AttExtents As Extents3d = AttRef.GeometricExtents
 
                                     If FlipHorizontal = True Then
                                         ' A horizontal flip sets IsMirroredInX and a vertical
                                         ' flip sets IsMirroredInY, matching the mirror that
                                         ' WorldDraw applied to the reference.
-                                        BLAR.IsMirroredInX = True
+                                        AttRef.IsMirroredInX = True
                                     Else
-                                        BLAR.IsMirroredInY = True
+                                        AttRef.IsMirroredInY = True
                                     End If
 
-                                    BLAR.Position = GetLocationAfterReset(BLAR.Position, bAX, BLAR.GeometricExtents)
+                                    AttRef.Position = GetLocationAfterReset(AttRef.Position, AttExtents, AttRef.GeometricExtents)
 
 
                                 End If
@@ -561,14 +561,14 @@ Public Class SymbolPreview
 
 
                             For Each objID As ObjectId In com
-                                Dim BLAR As AttributeReference = trans.GetObject(objID, OpenMode.ForWrite)
+                                Dim AttRef As AttributeReference = trans.GetObject(objID, OpenMode.ForWrite)
                                 If FlipHorizontal = True Then
-                                    BLAR.IsMirroredInX = True
+                                    AttRef.IsMirroredInX = True
                                 Else
-                                    BLAR.IsMirroredInY = True
+                                    AttRef.IsMirroredInY = True
                                 End If
-                                If BLAR.TextString.Trim = "" Then
-                                    BLAR.TextString = ""
+                                If AttRef.TextString.Trim = "" Then
+                                    AttRef.TextString = ""
                                 End If
 
                             Next
@@ -577,7 +577,7 @@ Public Class SymbolPreview
                         If TypeOf (dbGeo) Is MText Then
                             Dim Mt As MText = CType(dbGeo, MText)
                             If Mt.Text.Trim <> String.Empty Then
-                                Dim bAX As New Extents3d
+                                Dim AttExtents As New Extents3d
                                 Try
 
                                 Catch ex As System.Exception
