@@ -233,8 +233,8 @@ Public Class Accessories
             strAccID = strTmp.Replace("AccessoryID", "")
             ' CDbl throws on a remainder that is not numeric, and RemoveItem swallows the
             ' exception.
-            Dim intCHK As Integer = CDbl(strAccID) - 1
-            List(i).NameID = "AccessoryID" & intCHK
+            Dim intNewIndex As Integer = CDbl(strAccID) - 1
+            List(i).NameID = "AccessoryID" & intNewIndex
         Next
     End Sub
 

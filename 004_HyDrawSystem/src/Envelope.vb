@@ -406,15 +406,15 @@ Public Class Envelope
         Implements ICustomTypeDescriptor.GetProperties
         ' Create a collection object to hold property descriptors
         Dim moProps As New PropertyDescriptorCollection(Nothing)
-        Dim onewdesc As PropertyDescriptor
+        Dim oDescriptor As PropertyDescriptor
         Dim oresManager As New ResManager
         Dim Attrs() As Attribute
         Dim linattrs() As Attribute
         ReDim Attrs(1)
         Attrs(0) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(Drawing.Design.UITypeEditor))
         Attrs(1) = New TypeConverterAttribute(GetType(SymbolConverter))
-        onewdesc = New SymbolDescriptor(MyBase.PropSymbol, Attrs)
-        moProps.Add(onewdesc)
+        oDescriptor = New SymbolDescriptor(MyBase.PropSymbol, Attrs)
+        moProps.Add(oDescriptor)
         Dim attr() As Attribute
 
         ' Design data and model data share this one attribute array, so both rows get the same
@@ -423,19 +423,19 @@ Public Class Envelope
         attr(0) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(Drawing.Design.UITypeEditor))
         attr(1) = New TypeConverterAttribute(GetType(ModelAndDesignDataConverter))
         If Not (PropDesignData Is Nothing) Then
-            onewdesc = New DesignDataDescriptor(PropDesignData, attr)
-            moProps.Add(onewdesc)
+            oDescriptor = New DesignDataDescriptor(PropDesignData, attr)
+            moProps.Add(oDescriptor)
         End If
         ' The model data row is added even when PropModelData is Nothing, and its label comes
         ' from the localized "EnvelopeData" string.
-        onewdesc = New ModelDataDescriptor(PropModelData, oresManager.GetString("EnvelopeData"), attr)
-        moProps.Add(onewdesc)
+        oDescriptor = New ModelDataDescriptor(PropModelData, oresManager.GetString("EnvelopeData"), attr)
+        moProps.Add(oDescriptor)
         If Not (PropAccessories Is Nothing) Then
             ReDim linattrs(1)
             linattrs(0) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(Drawing.Design.UITypeEditor))
             linattrs(1) = New TypeConverterAttribute(GetType(AccessoriesColConverter))
-            onewdesc = New AccessoriesColDescriptor(PropAccessories, linattrs)
-            moProps.Add(onewdesc)
+            oDescriptor = New AccessoriesColDescriptor(PropAccessories, linattrs)
+            moProps.Add(oDescriptor)
         End If
         ' Reading LinkedDocuments requires PropLinkedData itself to be set; if it is Nothing,
         ' this check throws instead of skipping the row.
@@ -443,8 +443,8 @@ Public Class Envelope
             ReDim linattrs(1)
             linattrs(0) = New EditorAttribute(GetType(BlockEditorButtons).AssemblyQualifiedName, GetType(Drawing.Design.UITypeEditor))
             linattrs(1) = New TypeConverterAttribute(GetType(AccessoriesColConverter))
-            onewdesc = New LinkedDataDescriptor(PropLinkedData, linattrs)
-            moProps.Add(onewdesc)
+            oDescriptor = New LinkedDataDescriptor(PropLinkedData, linattrs)
+            moProps.Add(oDescriptor)
         End If
         ' Return the property descriptor collection
         Return moProps

@@ -42,7 +42,7 @@ Public Class HyDSystem
     ''' Accessories is kept and exposed but is never searched, selected, cleared or removed by the
     ''' identifier methods below.
     ''' </summary>
-    Private WithEvents Accesres As Accessories
+    Private WithEvents hydAccessories As Accessories
 #End Region
 
 #Region "Constructors"
@@ -59,7 +59,7 @@ Public Class HyDSystem
 
         hydConnections = New Connections()
 
-        Accesres = New Accessories()
+        hydAccessories = New Accessories()
 
         hydEnvelopes = New Envelopes()
 
@@ -93,7 +93,7 @@ Public Class HyDSystem
 
     Public ReadOnly Property Accessories() As Accessories
         Get
-            Return Accesres
+            Return hydAccessories
         End Get
     End Property
     ''' <summary>
@@ -116,16 +116,16 @@ Public Class HyDSystem
             ' A new Components collection is built on every read, so callers should read the
             ' property once rather than inside a loop; it is empty, not Nothing, when no component
             ' is selected.
-            Dim Cmands As New Components
+            Dim SelectedComps As New Components
             For Each comp As Component In hydComps
                 If comp.IsSelected Then
-                    Cmands.Add(comp)
+                    SelectedComps.Add(comp)
                 End If
             Next
 
             ' Assigning the property name sets the return value, so the getter ends with this
             ' collection.
-            SelectedComponents = Cmands
+            SelectedComponents = SelectedComps
 
         End Get
     End Property
@@ -323,22 +323,22 @@ Public Class HyDSystem
         ' Declared as Object so that one variable can walk collections of different item types.
         ' IsSelected is therefore resolved by late binding at run time, which requires Option
         ' Strict Off and fails at run time for any item without that member.
-        Dim ocom As Object
-        For Each ocom In Components
-            ocom.IsSelected = False
+        Dim oItem As Object
+        For Each oItem In Components
+            oItem.IsSelected = False
         Next
-        For Each ocom In Ports
-            ocom.IsSelected = False
+        For Each oItem In Ports
+            oItem.IsSelected = False
         Next
-        For Each ocom In Connections
-            ocom.IsSelected = False
+        For Each oItem In Connections
+            oItem.IsSelected = False
         Next
-        For Each ocom In Envelopes
-            ocom.IsSelected = False
+        For Each oItem In Envelopes
+            oItem.IsSelected = False
         Next
         ' Accessories are not cleared, matching AddToSelection, which never selects them.
-        For Each ocom In hydMiscComps
-            ocom.IsSelected = False
+        For Each oItem In hydMiscComps
+            oItem.IsSelected = False
         Next
 
     End Sub
@@ -384,10 +384,10 @@ Public Class HyDSystem
     ''' The sender from the Accessories collection is replaced by Me here, unlike the part handlers,
     ''' which pass the sender through unchanged.
     ''' </summary>
-    Private Sub Accesres_ItemIDChanged(sender As Object, e As AccesryPropertyChangedEventArgs) Handles Accesres.ItemIDChanged
+    Private Sub hydAccessories_ItemIDChanged(sender As Object, e As AccesryPropertyChangedEventArgs) Handles hydAccessories.ItemIDChanged
         RaiseEvent SystemAccesryItemIDChanged(Me, e)
     End Sub
-    Private Sub Accesres_MdoelDataValueChanged(sender As Object, e As AccesryPropertyChangedEventArgs) Handles Accesres.MdoelDataValueChanged
+    Private Sub hydAccessories_MdoelDataValueChanged(sender As Object, e As AccesryPropertyChangedEventArgs) Handles hydAccessories.MdoelDataValueChanged
         RaiseEvent SystemAccesryModelDataChanged(Me, e)
     End Sub
 

@@ -611,9 +611,9 @@ Friend Class OrificesColDescriptor
     ''' <summary>
     ''' The collection must not be Nothing, because its ToString names the base descriptor.
     ''' </summary>
-    Public Sub New(ByVal OficeCol As Orifices, ByVal attrs As System.Attribute())
-        MyBase.New(OficeCol.ToString, attrs)
-        OrificeColl = OficeCol
+    Public Sub New(ByVal OrificeCollection As Orifices, ByVal attrs As System.Attribute())
+        MyBase.New(OrificeCollection.ToString, attrs)
+        OrificeColl = OrificeCollection
         oresManager = New ResManager
     End Sub
 
