@@ -43,14 +43,14 @@ Partial Public Class HyDrawObjectsManager
             Using tr As OpenCloseTransaction = ActiveDWGDocument.Database.TransactionManager.StartOpenCloseTransaction
                 Try
 
-                    Dim aFiletList(0) As TypedValue
+                    Dim SymbolFilterValues(0) As TypedValue
                     Dim ents As ObjectId()
                     Dim oHYDItem As Entity
 
                     Dim oDwgDataBase As Database = ActiveDWGDocument.Database
                     Dim oEditor As Editor = ActiveDWGDocument.Editor
-                    aFiletList.SetValue(New TypedValue(1001, "VESTHyDraw"), 0)
-                    Dim oHYDSymbolFilter As New SelectionFilter(aFiletList)
+                    SymbolFilterValues.SetValue(New TypedValue(1001, "VESTHyDraw"), 0)
+                    Dim oHYDSymbolFilter As New SelectionFilter(SymbolFilterValues)
                     ' A fresh system is assigned before any entity is read, so
                     ' ReadSymbolProperties fills an empty model. Event handling also switches to
                     ' this instance at this point.
@@ -90,9 +90,9 @@ Partial Public Class HyDrawObjectsManager
                         Next
                     End If
 
-                    Dim aFiletListEnv(0) As TypedValue
-                    aFiletListEnv.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
-                    Dim oHYDSymbolEnvFilter As New SelectionFilter(aFiletListEnv)
+                    Dim EnvelopeFilterValues(0) As TypedValue
+                    EnvelopeFilterValues.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
+                    Dim oHYDSymbolEnvFilter As New SelectionFilter(EnvelopeFilterValues)
 
                     ' Envelope entities are read only after every symbol entity has been read.
                     ' They are filtered by a second extended data application name and added to
@@ -156,14 +156,14 @@ Partial Public Class HyDrawObjectsManager
         Using tr As Transaction = ActiveDWGDocument.Database.TransactionManager.StartTransaction
             Try
 
-                Dim aFiletList(0) As TypedValue
+                Dim SymbolFilterValues(0) As TypedValue
                 Dim ents As ObjectId()
                 Dim oHYDItem As Entity
 
                 Dim oDwgDataBase As Database = ActiveDWGDocument.Database
                 Dim oEditor As Editor = ActiveDWGDocument.Editor
-                aFiletList.SetValue(New TypedValue(1001, "VESTHyDraw"), 0)
-                Dim oHYDSymbolFilter As New SelectionFilter(aFiletList)
+                SymbolFilterValues.SetValue(New TypedValue(1001, "VESTHyDraw"), 0)
+                Dim oHYDSymbolFilter As New SelectionFilter(SymbolFilterValues)
                 ActiveHydrawSystem = New HyDSystem
 
                 Dim oBlockTable As BlockTable
@@ -194,9 +194,9 @@ Partial Public Class HyDrawObjectsManager
                     Next
                 End If
 
-                Dim aFiletListEnv(0) As TypedValue
-                aFiletListEnv.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
-                Dim oHYDSymbolEnvFilter As New SelectionFilter(aFiletListEnv)
+                Dim EnvelopeFilterValues(0) As TypedValue
+                EnvelopeFilterValues.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
+                Dim oHYDSymbolEnvFilter As New SelectionFilter(EnvelopeFilterValues)
 
                 ' This is the second pass, over entities tagged with the envelope application
                 ' name, after all symbols have been read.

@@ -898,9 +898,7 @@ Public Class HyDrawGenData
     Public Function GetAllUnits() As DataTable
         If MDataInterface.UseWCFService Then
             Try
-                Dim alltunits As DataTable = New DataTable
-                alltunits = returnClientHyDraw32BitDataService.GetAllUnits_HydrawData()
-                Return alltunits
+                Return returnClientHyDraw32BitDataService.GetAllUnits_HydrawData()
             Catch ex As Exception
                 MsgBox(oResManager.GetString("Error") & ex.Message)
                 Return Nothing

@@ -156,12 +156,12 @@ Public Class clsERPInterface
             ElseIf oRes.GetString("PromptoptionMoreOptions").Contains(promStr.StringResult) Then
                 ' The more-options path asks four yes/no questions on one reused prompt object.
                 ' Only the message changes between questions, and Yes stays the default each time.
-                Dim PromptQoP As PromptKeywordOptions = New PromptKeywordOptions("")
-                PromptQoP.Message = oRes.GetString("PromptOptionIncludeComponents")
-                PromptQoP.Keywords.Add(oRes.GetString("PromptDoptionYes"))
-                PromptQoP.Keywords.Add(oRes.GetString("PromptDoptionNo"))
-                PromptQoP.Keywords.Default = oRes.GetString("PromptDoptionYes")
-                Dim PromResult As PromptResult = acDoc.Editor.GetKeywords(PromptQoP)
+                Dim IncludePrompt As PromptKeywordOptions = New PromptKeywordOptions("")
+                IncludePrompt.Message = oRes.GetString("PromptOptionIncludeComponents")
+                IncludePrompt.Keywords.Add(oRes.GetString("PromptDoptionYes"))
+                IncludePrompt.Keywords.Add(oRes.GetString("PromptDoptionNo"))
+                IncludePrompt.Keywords.Default = oRes.GetString("PromptDoptionYes")
+                Dim PromResult As PromptResult = acDoc.Editor.GetKeywords(IncludePrompt)
                 ' A cancel or other non-OK status at any question aborts all of them with False,
                 ' even if earlier answers were already stored in the ByRef flags.
                 If PromResult.Status = PromptStatus.OK Then
@@ -173,8 +173,8 @@ Public Class clsERPInterface
                 Else
                     Return False
                 End If
-                PromptQoP.Message = oRes.GetString("PromptMIncludeComponentAccessories")
-                PromResult = acDoc.Editor.GetKeywords(PromptQoP)
+                IncludePrompt.Message = oRes.GetString("PromptMIncludeComponentAccessories")
+                PromResult = acDoc.Editor.GetKeywords(IncludePrompt)
                 If PromResult.Status = PromptStatus.OK Then
                     If PromResult.StringResult = oRes.GetString("PromptDoptionYes") Then
                         IncludeComponentAccessories = True
@@ -187,8 +187,8 @@ Public Class clsERPInterface
                 ' The child-item question is asked only when components or their accessories are
                 ' included. Otherwise both child flags keep the caller's values.
                 If IncludeComponentAccessories Or IncludeComponents Then
-                    PromptQoP.Message = oRes.GetString("IncludeChildItems")
-                    PromResult = acDoc.Editor.GetKeywords(PromptQoP)
+                    IncludePrompt.Message = oRes.GetString("IncludeChildItems")
+                    PromResult = acDoc.Editor.GetKeywords(IncludePrompt)
                     If PromResult.Status = PromptStatus.OK Then
                         If PromResult.StringResult = oRes.GetString("PromptDoptionYes") Then
                             IncludeSubChildItem = True
@@ -204,8 +204,8 @@ Public Class clsERPInterface
                     End If
                 End If
 
-                PromptQoP.Message = oRes.GetString("PromptMIncludeSystemAccessories")
-                PromResult = acDoc.Editor.GetKeywords(PromptQoP)
+                IncludePrompt.Message = oRes.GetString("PromptMIncludeSystemAccessories")
+                PromResult = acDoc.Editor.GetKeywords(IncludePrompt)
                 If PromResult.Status = PromptStatus.OK Then
                     If PromResult.StringResult = oRes.GetString("PromptDoptionYes") Then
                         IncludeSystemAccessories = True
