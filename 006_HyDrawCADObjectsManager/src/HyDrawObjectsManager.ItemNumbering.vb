@@ -431,8 +431,8 @@ Partial Public Class HyDrawObjectsManager
                 ItemIDUtility.IsReplaceAccessories = IsReplaceAccessory
                 If HydrwComp.Accessories.Count > 0 Then
                     Dim ParentItemID As String = HydrwComp.Symbol.ItemID.Value.ToString()
-                    Dim AccessoryPrefix As String = String.Empty
-                    AccessoryPrefix = HydrwComp.ModelData("ModelCode").Value
+                    Dim ParentModelCode As String = String.Empty
+                    ParentModelCode = HydrwComp.ModelData("ModelCode").Value
 
                     ' UpdateUplineBom is False only when the accessories are numbered just
                     ' because ExcludeAccessories is off, that is, when the parent component
@@ -446,7 +446,7 @@ Partial Public Class HyDrawObjectsManager
                         End If
                     End If
                     ItemIDUtility.AssignNewItemIDToAccessories(HydrwComp.Accessories, sPrefix,
-                                        UpdateUplineBom, AccessoryPrefix, ItemIDNumber, ParentItemID, DREGsetting, SymbolID, ItemWithQMarkOnly)
+                                        UpdateUplineBom, ParentModelCode, ItemIDNumber, ParentItemID, DREGsetting, SymbolID, ItemWithQMarkOnly)
                 End If
 
             Catch

@@ -90,10 +90,10 @@ Partial Public Class HyDrawObjectsManager
                                     ' Connector symbols go into Connections only. They are
                                     ' never passed to UpdateforObjectManager, so their data
                                     ' never reaches the parts list.
-                                    Dim Component As New HyDrawSystem.Connection
-                                    ConnectionProperty.ReadData(Entity, Component)
-                                    If Not Component Is Nothing Then
-                                        ActiveHydrawSystem.Connections.Add(Component)
+                                    Dim oConnection As New HyDrawSystem.Connection
+                                    ConnectionProperty.ReadData(Entity, oConnection)
+                                    If Not oConnection Is Nothing Then
+                                        ActiveHydrawSystem.Connections.Add(oConnection)
                                     End If
                                 Else
                                     Dim Component As New Component
@@ -106,10 +106,10 @@ Partial Public Class HyDrawObjectsManager
                                 End If
                             End If
                         ElseIf ConnectionProperty.IsValidConnectionLine(Entity) Then
-                            Dim Component As New HyDrawSystem.Connection
-                            ConnectionProperty.ReadData(Entity, Component)
-                            If Not Component Is Nothing Then
-                                ActiveHydrawSystem.Connections.Add(Component)
+                            Dim oConnection As New HyDrawSystem.Connection
+                            ConnectionProperty.ReadData(Entity, oConnection)
+                            If Not oConnection Is Nothing Then
+                                ActiveHydrawSystem.Connections.Add(oConnection)
                             End If
 
                         ElseIf SymbolProperty.IsEnvelope(Entity) Then
