@@ -2786,9 +2786,9 @@ continueOnNextNode_:
                                         oExtConn.ReadData(obline, oLineConnection)
                                         Dim S As Double = 1E+14
                                         If Not oLineConnection Is Nothing Then
-                                            If Not oLineConnection.ModelData Is Nothing AndAlso Not CType(oLineConnection.ModelData, HyDrawSystem.Properties)("RatedPressure") Is Nothing Then
-                                                If Not CType(oLineConnection.ModelData, HyDrawSystem.Properties)("RatedPressure").Value = String.Empty Then
-                                                    S = CDbl(CStr(CType(oLineConnection.ModelData, HyDrawSystem.Properties)("RatedPressure").Value))
+                                            If Not oLineConnection.ModelData Is Nothing AndAlso Not oLineConnection.ModelData("RatedPressure") Is Nothing Then
+                                                If Not oLineConnection.ModelData("RatedPressure").Value = String.Empty Then
+                                                    S = CDbl(oLineConnection.ModelData("RatedPressure").Value)
                                                 End If
                                             End If
 
