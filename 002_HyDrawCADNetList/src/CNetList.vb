@@ -2462,9 +2462,7 @@ continueOnNextNode_:
     ''' </summary>
     Private Function ByteArrayToStr(dBytes As Byte()) As String
         Dim enc As New System.Text.ASCIIEncoding()
-        Dim retStr As String
-        retStr = enc.GetString(dBytes)
-        Return retStr
+        Return enc.GetString(dBytes)
     End Function
 
     ''' <summary>

@@ -756,8 +756,7 @@ Partial Public Class Editproperties
             If m Is Nothing Then
                 Return Nothing
             End If
-            Dim objRet As Object = m.Invoke(objInstance, aobjParams)
-            Return objRet
+            Return m.Invoke(objInstance, aobjParams)
         Catch
             Throw
         End Try

@@ -326,10 +326,7 @@ Partial Public Class HyDrawObjectsManager
     Private Function ReadRotationFromXData(oEntity As BlockReference) As String
         Dim appName As String = "HyDrawRotation"
         Dim rbData As ResultBuffer = oEntity.GetXDataForApplication(appName)
-        Dim strValue As String
-        strValue = GetStrFromBuffer(rbData)
-
-        Return strValue
+        Return GetStrFromBuffer(rbData)
 
     End Function
 

@@ -201,8 +201,7 @@ Partial Public Class HyDrawObjectsManager
     ''' </summary>
     Public Shared Function ByteArrayToStr(ByVal dBytes() As Byte) As String
         Dim enc As New ASCIIEncoding
-        Dim str As String = enc.GetString(dBytes)
-        Return str
+        Return enc.GetString(dBytes)
     End Function
 
     ''' <summary>

@@ -53,9 +53,7 @@ Partial Public Class ERPInterfaceService
     ''' </summary>
     Public Function ValidateUser(ByVal Password As String) As Boolean
         Try
-            Dim bValid As Boolean
-            bValid = client.isValidUser(Password)
-            Return bValid
+            Return client.isValidUser(Password)
         Catch ex As Exception
             Return False
         End Try

@@ -634,8 +634,7 @@ Public Class FetchFromERP
     Private Function GetXMLPath(ByVal ExcelPath As String) As String
         Dim folders() As String = ExcelPath.Split(New Char() {"\"c})
         Dim ExcelName As String = folders(folders.Length - 1)
-        Dim XMLPath As String = ExcelPath.Replace(ExcelName, "ERPServiceConfiguration.xml")
-        Return XMLPath
+        Return ExcelPath.Replace(ExcelName, "ERPServiceConfiguration.xml")
     End Function
 
     ''' <summary>
