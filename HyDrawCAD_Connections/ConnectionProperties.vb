@@ -28,7 +28,7 @@ Public Class ConnectionProperties
         Dim netInfo As ResultBuffer = oEntity.GetXDataForApplication(HyDrawXData.NetInfoApp)
         If netInfo IsNot Nothing Then
             For Each tv As TypedValue In netInfo
-                If tv.TypeCode = 1000 Then
+                If tv.TypeCode = DxfCode.ExtendedDataAsciiString Then
                     If CStr(tv.Value).Trim() <> String.Empty Then oConnection.Symbol.ConnectionNet = CStr(tv.Value)
                     Exit For
                 End If

@@ -1299,7 +1299,7 @@ Partial Public Class CNetList
                 acTrans.AddNewlyCreatedDBObject(oRegTableRecord, True)
             End If
             Dim xDatabuffer As New ResultBuffer()
-            xDatabuffer.Add(New TypedValue(1001, "HyDrawNetListErrorDot"))
+            xDatabuffer.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "HyDrawNetListErrorDot"))
             xDatabuffer.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, "HyDrawNetListErrorDot"))
             ErrorDotBlkRef.XData = xDatabuffer
         Catch ex As Exception
@@ -1419,8 +1419,8 @@ Partial Public Class CNetList
                             ' The name goes in as a 1000 (ASCII string) group, which
                             ' ReadNetInfoData returns for polylines.
                             Dim oResultBuffer As New ResultBuffer
-                            oResultBuffer.Add(New TypedValue(1001, AppName))
-                            oResultBuffer.Add(New TypedValue(1000, oNets.NetName))
+                            oResultBuffer.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, AppName))
+                            oResultBuffer.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, oNets.NetName))
 
                             AddXDataApp(AppName)
 
@@ -1512,7 +1512,7 @@ continueOnNextNode_:
     Private Function GetBufferFromString(Str As String, AppName As String) As ResultBuffer
 
         Dim oResBuf As New ResultBuffer()
-        oResBuf.Add(New TypedValue(1001, AppName))
+        oResBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, AppName))
 
         'Add entire string as a binary chunk between apps XData groups
         Dim enc As New System.Text.ASCIIEncoding()
@@ -1529,13 +1529,13 @@ continueOnNextNode_:
             ' to 127 bytes goes into a chunk sized to fit.
             If (currentIndex < bytes.Length - 127) Then
                 Array.Copy(bytes, currentIndex, chunk, 0, 127)
-                oResBuf.Add(New TypedValue(1004, chunk))
+                oResBuf.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, chunk))
                 currentIndex = currentIndex + 127
             ElseIf currentIndex < bytes.Length Then
                 Dim RemainingBytes As Integer = CInt((bytes.Length - currentIndex))
                 chunk = New Byte(RemainingBytes - 1) {}
                 Array.Copy(bytes, currentIndex, chunk, 0, RemainingBytes)
-                oResBuf.Add(New TypedValue(1004, chunk))
+                oResBuf.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, chunk))
                 currentIndex = currentIndex + 127
             End If
         Next i
@@ -2708,9 +2708,9 @@ continueOnNextNode_:
                                                                         ' empty one when there was none, and puts the net
                                                                         ' pressure second.
                                                                         oResBuffer = New ResultBuffer()
-                                                                        oResBuffer.Add(New TypedValue(1001, "PortOpParams"))
-                                                                        oResBuffer.Add(New TypedValue(1000, temp1))
-                                                                        oResBuffer.Add(New TypedValue(1000, NetItm.NetPressure))
+                                                                        oResBuffer.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "PortOpParams"))
+                                                                        oResBuffer.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, temp1))
+                                                                        oResBuffer.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, NetItm.NetPressure))
                                                                         AddXData(attRef.ObjectId, oResBuffer)
                                                                     End If
                                                                 End If

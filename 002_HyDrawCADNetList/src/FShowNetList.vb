@@ -479,7 +479,7 @@ Public Class FShowNetList
                 Try
                     ' Items of other type codes are skipped. The first matching string ends the
                     ' search.
-                    If NetInfoValue.TypeCode = 1000 Then
+                    If NetInfoValue.TypeCode = DxfCode.ExtendedDataAsciiString Then
                         Return NetInfoValue.Value
                     End If
                 Catch ex As Exception

@@ -43,7 +43,7 @@ Public NotInheritable Class HyDrawXData
         If rb Is Nothing Then Return String.Empty
         Dim bytes As New List(Of Byte)
         For Each tv As TypedValue In rb
-            If (tv.TypeCode = 1004 OrElse tv.TypeCode = 310) AndAlso TypeOf tv.Value Is Byte() Then
+            If (tv.TypeCode = DxfCode.ExtendedDataBinaryChunk OrElse tv.TypeCode = 310) AndAlso TypeOf tv.Value Is Byte() Then
                 bytes.AddRange(CType(tv.Value, Byte()))
             End If
         Next
@@ -67,7 +67,7 @@ Public NotInheritable Class HyDrawXData
 
     ''' <summary>An xdata buffer: 1001 application name, then the text in 1004 chunks.</summary>
     Public Shared Function StringToBuffer(ByVal text As String, ByVal appName As String) As ResultBuffer
-        Dim rb As New ResultBuffer(New TypedValue(1001, appName))
+        Dim rb As New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, appName))
         For Each tv As TypedValue In StringToChunks(text, 1004)
             rb.Add(tv)
         Next

@@ -419,7 +419,7 @@ Public Class SymbolPreview
                             Dim oTv As TypedValue = XDataEnumerator.Current
                             ' Group code 1001 marks a registered application name inside
                             ' extended data, so only those names are tested.
-                            If ((oTv.TypeCode = 1001)) Then
+                            If ((oTv.TypeCode = DxfCode.ExtendedDataRegAppName)) Then
                                 ' In VB, And binds tighter than Or, so this reads as (SOLENOID
                                 ' and ID) or FUNCTION. For example, "SOLENOID1ID" matches,
                                 ' "XFUNCTION" matches, and "SOLENOID" alone does not. Matching

@@ -527,8 +527,8 @@ Public Class SymbolProperty
                                  Dim space As BlockTableRecord = tr.GetObject(ent.OwnerId, OpenMode.ForWrite)
                                  space.AppendEntity(shape)
                                  tr.AddNewlyCreatedDBObject(shape, True)
-                                 Dim rb As New ResultBuffer(New TypedValue(1001, HyDrawXData.BalloonApp))
-                                 rb.Add(New TypedValue(1000, ent.Handle.Value.ToString(CultureInfo.InvariantCulture)))
+                                 Dim rb As New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, HyDrawXData.BalloonApp))
+                                 rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, ent.Handle.Value.ToString(CultureInfo.InvariantCulture)))
                                  HyDrawXData.SetXData(shape, rb)
                              End Sub)
     End Sub
@@ -563,7 +563,7 @@ Public Class SymbolProperty
             Dim rb As ResultBuffer = candidate.GetXDataForApplication(HyDrawXData.BalloonApp)
             If rb Is Nothing Then Continue For
             For Each tv As TypedValue In rb
-                If tv.TypeCode = 1000 AndAlso CStr(tv.Value) = owner Then
+                If tv.TypeCode = DxfCode.ExtendedDataAsciiString AndAlso CStr(tv.Value) = owner Then
                     result.Add(candidate)
                     Exit For
                 End If

@@ -138,7 +138,7 @@ Partial Public Class HyDrawObjectsManager
         ' DXF code 1001 names an extended-data application, so SelectAll returns only entities
         ' carrying xdata registered as "VESTHyDrawPartsList". Entities with that tag that are not
         ' tables are skipped below.
-        Filter(0) = (New Autodesk.AutoCAD.DatabaseServices.TypedValue(1001, "VESTHyDrawPartsList"))
+        Filter(0) = (New Autodesk.AutoCAD.DatabaseServices.TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawPartsList"))
         Dim SelectionFilter As New Autodesk.AutoCAD.EditorInput.SelectionFilter(Filter)
         Dim PromptResult As Autodesk.AutoCAD.EditorInput.PromptSelectionResult = DocumentObj.Editor.SelectAll(SelectionFilter)
         Dim oSSet As Autodesk.AutoCAD.EditorInput.SelectionSet = PromptResult.Value
@@ -292,7 +292,7 @@ Partial Public Class HyDrawObjectsManager
         '1. Get all the Partslist table on drawing
         Dim DocumentObj As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim Filter(0) As Autodesk.AutoCAD.DatabaseServices.TypedValue
-        Filter(0) = (New Autodesk.AutoCAD.DatabaseServices.TypedValue(1001, "VESTHyDrawPartsList"))
+        Filter(0) = (New Autodesk.AutoCAD.DatabaseServices.TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawPartsList"))
         Dim SelectionFilter As New Autodesk.AutoCAD.EditorInput.SelectionFilter(Filter)
         Dim PromptResult As Autodesk.AutoCAD.EditorInput.PromptSelectionResult = DocumentObj.Editor.SelectAll(SelectionFilter)
         Dim oSSet As Autodesk.AutoCAD.EditorInput.SelectionSet = PromptResult.Value

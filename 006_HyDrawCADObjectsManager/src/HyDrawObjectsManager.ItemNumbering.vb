@@ -30,7 +30,7 @@ Partial Public Class HyDrawObjectsManager
             ' Group code 1001 filters on the extended-data application name, and SelectAll
             ' searches the whole drawing without asking the user, so only entities registered
             ' under this name are returned.
-            TV(0) = New TypedValue(1001, "VESTHyDraw")
+            TV(0) = New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDraw")
             oFilter = New SelectionFilter(TV)
             Dim SelRes As PromptSelectionResult
             SelRes = ActiveDWGDocument.Editor.SelectAll(oFilter)
@@ -91,7 +91,7 @@ Partial Public Class HyDrawObjectsManager
             ReDim TV(0)
             ' The second pass covers envelope polylines tagged under a separate application
             ' name. A polyline tagged under both names reaches AddEnvelope in both passes.
-            TV(0) = New TypedValue(1001, "VESTHyDrawEnv")
+            TV(0) = New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawEnv")
             oFilter = New SelectionFilter(TV)
             SelRes = ActiveDWGDocument.Editor.SelectAll(oFilter)
             ' The set is reset so that a failed second selection cannot make the loop below

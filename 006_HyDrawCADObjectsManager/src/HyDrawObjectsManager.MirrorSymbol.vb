@@ -355,11 +355,11 @@ Partial Public Class HyDrawObjectsManager
                 ' The x-data must start with 1001 dxfCode
                 ' Then the x-data can contain any of the other dxfCodes
                 rb = New ResultBuffer
-                rb.Add(New TypedValue(1001, appName))
+                rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, appName))
                 Dim myEncode As System.Text.UTF8Encoding = New System.Text.UTF8Encoding
                 ' The 1004 group code holds binary data, so the rotation is stored as its UTF-8
                 ' bytes.
-                rb.Add(New TypedValue(1004, myEncode.GetBytes(oRotation)))
+                rb.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, myEncode.GetBytes(oRotation)))
 
                 ' The reference is upgraded only for the assignment and then downgraded, returning
                 ' it to read mode.

@@ -399,7 +399,7 @@ Partial Public Class HyDrawObjectsManager
     Friend Shared Function GetBufferFromString(ByVal Str As String, AppName As String) As ResultBuffer
         Dim i As Integer = 0
         Dim res As New ResultBuffer()
-        res.Add(New TypedValue(1001, AppName))
+        res.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, AppName))
         Dim encoding As New Text.UTF8Encoding()
         Dim chunk As Byte() = New Byte(126) {}
         i = 0
@@ -417,7 +417,7 @@ Partial Public Class HyDrawObjectsManager
             If i < (encodedString.Length - 127) Then
                 '  Copy current iteration's 127 bytes
                 Array.Copy(encodedString, i, chunk, 0, 127)
-                res.Add(New TypedValue(1004, chunk))
+                res.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, chunk))
                 ' Jump i to next starting sub string chunk
                 i += 127
             ElseIf i < encodedString.Length Then
@@ -428,7 +428,7 @@ Partial Public Class HyDrawObjectsManager
                 chunk = New Byte(remainder - 1) {}
                 '  Copy the remaining bytes
                 Array.Copy(encodedString, i, chunk, 0, remainder)
-                res.Add(New TypedValue(1004, chunk))
+                res.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, chunk))
                 ' Jump i to next starting sub string chunk
                 i += 127
             End If

@@ -49,7 +49,7 @@ Partial Public Class HyDrawObjectsManager
 
                     Dim oDwgDataBase As Database = ActiveDWGDocument.Database
                     Dim oEditor As Editor = ActiveDWGDocument.Editor
-                    SymbolFilterValues.SetValue(New TypedValue(1001, "VESTHyDraw"), 0)
+                    SymbolFilterValues.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDraw"), 0)
                     Dim oHYDSymbolFilter As New SelectionFilter(SymbolFilterValues)
                     ' A fresh system is assigned before any entity is read, so
                     ' ReadSymbolProperties fills an empty model. Event handling also switches to
@@ -91,7 +91,7 @@ Partial Public Class HyDrawObjectsManager
                     End If
 
                     Dim EnvelopeFilterValues(0) As TypedValue
-                    EnvelopeFilterValues.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
+                    EnvelopeFilterValues.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawEnv"), 0)
                     Dim oHYDSymbolEnvFilter As New SelectionFilter(EnvelopeFilterValues)
 
                     ' Envelope entities are read only after every symbol entity has been read.
@@ -162,7 +162,7 @@ Partial Public Class HyDrawObjectsManager
 
                 Dim oDwgDataBase As Database = ActiveDWGDocument.Database
                 Dim oEditor As Editor = ActiveDWGDocument.Editor
-                SymbolFilterValues.SetValue(New TypedValue(1001, "VESTHyDraw"), 0)
+                SymbolFilterValues.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDraw"), 0)
                 Dim oHYDSymbolFilter As New SelectionFilter(SymbolFilterValues)
                 ActiveHydrawSystem = New HyDSystem
 
@@ -195,7 +195,7 @@ Partial Public Class HyDrawObjectsManager
                 End If
 
                 Dim EnvelopeFilterValues(0) As TypedValue
-                EnvelopeFilterValues.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
+                EnvelopeFilterValues.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawEnv"), 0)
                 Dim oHYDSymbolEnvFilter As New SelectionFilter(EnvelopeFilterValues)
 
                 ' This is the second pass, over entities tagged with the envelope application

@@ -29,7 +29,7 @@ Partial Public Class HyDrawObjectsManager
             Try
                 ' Any other type code is skipped, so mixed buffers are handled, but only the
                 ' binary chunks contribute to the result.
-                If myOneTypedValue.TypeCode = 1004 Then
+                If myOneTypedValue.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                     myOneByteArray = CType(myOneTypedValue.Value, Byte())
                     If myNoOfAccumByte = 1 Then
                         myOffset = 0
