@@ -428,7 +428,6 @@ Partial Public Class CNetList
         Dim tempStrArr() As String
         Dim tempSubStrArr() As String
         Dim NetItem As NetList
-        Dim ElementArr() As String
         Dim SubNetList As NetList
         Dim ItemDetails As String
         Dim ItemXposOfNet As Int32
@@ -979,7 +978,6 @@ Partial Public Class CNetList
     ''' </summary>
     Private Function AlignmentBoxOvelaps(AlBoxData1 As AlignmentBoxData, AlBoxData2 As AlignmentBoxData) As Boolean
         Dim bOverlaps As Boolean = False
-        Dim Pt1, Pt2, Pt3, Pt4 As Geometry.Point3d
         Dim ptColl As Geometry.Point3dCollection
         Dim Polylin1, Polyline2 As Polyline
 
@@ -1167,7 +1165,6 @@ Partial Public Class CNetList
     ''' </summary>
     Public Sub InsertErrorDot(oPoint As Point3d)
         Dim acLckDoc As DocumentLock
-        Dim tempEntDotBlkRef As Entity
         Dim dotname As String = "HyDrawNetListErrorDot"
         Dim oUtility As New HyDrawCAD2020_Utility.CUtility
 
@@ -1231,7 +1228,6 @@ Partial Public Class CNetList
     ''' </summary>
     Public Sub InsertErrorDot(ByVal SymbolObjID As ObjectId, ByVal PortBlockObjID As ObjectId)
         Dim acLckDoc As DocumentLock
-        Dim tempEntDotBlkRef As Entity
         Dim dotname As String = "HyDrawNetListErrorDot"
 
         Dim oUtility As New HyDrawCAD2020_Utility.CUtility

@@ -24,13 +24,10 @@ Partial Public Class HyDrawObjectsManager
     ''' </summary>
     Private Sub MirrorSingleSymbol(oEntity As Entity, acTrans As Transaction, oMiirrorText As Boolean, IsChildSymbol As Boolean, oRotation As Double, IsErased As Boolean, oSymbolProperty As SymbolProperty, oConnectionProperty As ConnectionProperties, oCollecion As ObjectIdCollection)
         Dim acBlkRef As BlockReference
-        Dim pnt1, pnt2 As Point3d
         Dim blkTableRecord As BlockTableRecord
-        Dim dynAttCol As AttributeCollection
         Dim dynBlkTblRecEnum As BlockTableRecordEnumerator
         Dim Rotation As String
         Dim lFlip As Boolean
-        Dim blkThatReferences As ObjectIdCollection
         Dim handlecol As Collection
         Dim myoidcol As AttributeCollection
         Dim id As ObjectId
