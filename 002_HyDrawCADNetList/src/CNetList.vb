@@ -223,7 +223,7 @@ Partial Public Class CNetList
     Public Function ReadNetList(objectIdColl As ObjectIdCollection) As NetLists
         acDoc = Core.Application.DocumentManager.MdiActiveDocument()
 
-        Dim Settings As New Settings
+        Dim Settings As Settings
 
         Settings = HyDrawCAD2020_Utility.CUtility.ReadData(Core.Application.DocumentManager.MdiActiveDocument)
         If Settings.DrawingUnit = Settings.EnumUnitType.Metric Then
@@ -341,7 +341,7 @@ Partial Public Class CNetList
         ' Symbol property reader shared by every later step. It must exist before PopulateShapes,
         ' which uses it to skip jumping references.
         oSymbolproperty = New SymbolProperty(acDoc)
-        Dim Settings As New Settings
+        Dim Settings As Settings
 
         Settings = HyDrawCAD2020_Utility.CUtility.ReadData(acDoc)
 

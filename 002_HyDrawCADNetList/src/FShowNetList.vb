@@ -1926,7 +1926,7 @@ NotheingToddo:
     ''' unit.
     ''' </summary>
     Private Sub ReadNetsListSettings()
-        Dim oSettings As New Settings
+        Dim oSettings As Settings
 
         oSettings = CUtility.ReadData(Core.Application.DocumentManager.MdiActiveDocument)
 
