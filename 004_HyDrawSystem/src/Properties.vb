@@ -43,11 +43,7 @@ Inherits CollectionBase
             End If
         End Get
         Set(value As PropertySpec)
-            Dim OldProperty As PropertySpec = CType(List(index), PropertySpec)
-            If OldProperty IsNot Nothing Then
-                RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
-                RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
-            End If
+            DetachProperty(CType(List(index), PropertySpec))
             AddHandler value.ValueChanged, AddressOf HandleValueChanged
             AddHandler value.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
             List.Item(index) = value
@@ -73,9 +69,7 @@ Inherits CollectionBase
             InternalName = InternalName.ToUpper
             For Index As Integer = 0 To List.Count - 1
                 If List(Index).InternalName.ToUpper = InternalName Then
-                    Dim OldProperty As PropertySpec = CType(List(Index), PropertySpec)
-                    RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
-                    RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
+                    DetachProperty(CType(List(Index), PropertySpec))
                     AddHandler value.ValueChanged, AddressOf HandleValueChanged
                     AddHandler value.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
                     List.Item(Index) = value
@@ -136,13 +130,17 @@ Inherits CollectionBase
     Public Sub RemoveProperty(ByVal InternalName As String)
         For Index As Integer = 0 To List.Count - 1
             If List(Index).InternalName = InternalName Then
-                Dim OldProperty As PropertySpec = CType(List(Index), PropertySpec)
-                RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
-                RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
+                DetachProperty(CType(List(Index), PropertySpec))
                 List.Remove(List(Index))
                 Exit Sub
             End If
         Next
+    End Sub
+
+    Private Sub DetachProperty(ByVal OldProperty As PropertySpec)
+        If OldProperty Is Nothing Then Return
+        RemoveHandler OldProperty.ValueChanged, AddressOf HandleValueChanged
+        RemoveHandler OldProperty.EditValueFromMasterListInvoked, AddressOf HandleValueEditorInvoked
     End Sub
 
     ''' <summary>
