@@ -353,11 +353,7 @@ Partial Public Class HyDrawObjectsManager
         End If
         ' Cell (0,0) sets the highlight: changed cells turn red unless that cell is itself red, in
         ' which case they get index 0 with ColorMethod.None instead.
-        If mPartListTable.Cells(0, 0).Contents(0).ContentColor = Color.FromColor(System.Drawing.Color.Red) Then
-            mCellContent.ContentColor = Color.FromColorIndex(ColorMethod.None, 0)
-        Else
-            mCellContent.ContentColor = Color.FromColor(System.Drawing.Color.Red)
-        End If
+        mCellContent.ContentColor = Highlight
     End Sub
     Private Shared Function GetRowQuantity(ByVal mPartListTable As Table, ByVal RowIndex As Integer) As Integer
         For j As Integer = 0 To mPartListTable.Columns.Count - 1
