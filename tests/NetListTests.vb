@@ -169,6 +169,74 @@ Public Class NetListTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FailedRecreate_KeepsTheNetsThatOkSaves()
+        Dim doc As Document = Open(ExampleDrawing)
+        Dim cylinder As ObjectId = doc.Database.GetObjectId(False, New Handle(&H36), 0)
+        FShowNetList.SetResourceManager(New VestLocalization.ResManager())
+        Using form As New FShowNetList(), answer As New MessageAnswer()
+            HostInput.Enqueue("2F 32 34 36 38 3A 3B 3C 3D")
+            Assert.True(form.PrepareNetInfo())
+            form.Show()
+            ' A duplicate item ID makes the rebuild throw; it is told and the nets shown stay.
+            Using doc.LockDocument()
+                Call New HyDrawCAD_InsertSymbol.SymbolProperty(doc).UpadateItemID(cylinder, "V1")
+            End Using
+            CType(form.Controls.Find("BtnRecreate", True)(0), Button).PerformClick()
+            Assert.Equal(1, answer.Count)
+            Using doc.LockDocument()
+                Call New HyDrawCAD_InsertSymbol.SymbolProperty(doc).UpadateItemID(cylinder, "C1")
+            End Using
+            CType(form.Controls.Find("cmdOK", True)(0), Button).PerformClick()
+        End Using
+        Assert.Equal({"NET-1: P1-P, G1-G, V1-P", "NET-2: V1-A, C1-A", "NET-3: V1-T, T1-T"}, NetTexts(New CNetList().ReadNetList(Selection(doc, &H3E))))
+    End Sub
+
+    <Fact>
+    Public Sub MissingListFormats_AreToldAndTheListOpensEmpty()
+        Dim saved As String = Environment.GetEnvironmentVariable("HYDRAW_SETTINGS")
+        Dim settings As String = IO.Path.Combine(Folder, "UserSettings.xml")
+        IO.File.WriteAllText(settings, "<HyDrawUserSettings><ListsSettingsFile>" & IO.Path.Combine(Folder, "none.xml") & "</ListsSettingsFile></HyDrawUserSettings>")
+        Environment.SetEnvironmentVariable("HYDRAW_SETTINGS", settings)
+        Try
+            Open(ExampleDrawing)
+            FShowNetList.SetResourceManager(New VestLocalization.ResManager())
+            Using form As New FShowNetList(), answer As New MessageAnswer()
+                HostInput.Enqueue("2F 32 34 36 38 3A 3B 3C 3D")
+                Assert.True(form.PrepareNetInfo())
+                form.Show()
+                Assert.Equal(1, answer.Count)
+                Assert.Equal(0, CType(form.Controls.Find("NetListDataGridView", True)(0), DataGridView).Rows.Count)
+                form.Close()
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("HYDRAW_SETTINGS", saved)
+        End Try
+    End Sub
+
+    ''' <summary>Closes each message box shown during the test, as the user pressing OK, and counts them.</summary>
+    Private NotInheritable Class MessageAnswer
+        Implements IDisposable
+
+        Public Count As Integer
+        Private WithEvents Ticker As New System.Windows.Forms.Timer With {.Interval = 50}
+
+        Public Sub New()
+            Ticker.Start()
+        End Sub
+
+        Private Sub Ticker_Tick(sender As Object, e As EventArgs) Handles Ticker.Tick
+            Dim top As Form = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+            If top Is Nothing Then Return
+            Count += 1
+            top.Close()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Ticker.Dispose()
+        End Sub
+    End Class
+
     ''' <summary>Answers the save dialog shown during the test: types the file name and presses Save.</summary>
     Private NotInheritable Class SaveDialogAnswer
         Implements IDisposable

@@ -749,6 +749,8 @@ Public Class FShowNetList
         ' Format loading must come first. ReadNetsListSettings reads oNetsListSetting and sets
         ' CurrentFormat, which the sort choice below needs.
         LoadNetslistFormats()
+        ' Without a readable list format the user has been told so, and the grid is left empty.
+        If oNetsListSetting Is Nothing OrElse oNetsListSetting.Lists.Formats Is Nothing Then Exit Sub
         ReadNetsListSettings()
 
         ' Sorting comes before renaming, so the NET-n numbers follow the sorted order.
@@ -1158,7 +1160,8 @@ NotheingToddo:
         Catch
         End Try
 
-        oCreateNets = New CNetList
+        Dim oNewNets As New CNetList
+        Dim oNewNetLists As NetLists
         ' Normally the selection from PrepareNetInfo is reused, and the user is asked to select
         ' again only when none is held.
         If objectIdColl Is Nothing Then objectIdColl = HyDrawCAD_CommonFunction.CCommand.SelectSymbolsPortConnectionLines(acDoc, True, True, True, False, "")
@@ -1167,7 +1170,7 @@ NotheingToddo:
             Try
                 ' CreateNetList is used here rather than ReadNetList, so the nets are rebuilt from
                 ' the entities instead of read back.
-                oNetLists = oCreateNets.CreateNetList(objectIdColl)
+                oNewNetLists = oNewNets.CreateNetList(objectIdColl)
             Catch ex As CreateNetException
                 MsgBox(ex.Message, , Me.Text)
                 Exit Sub
@@ -1175,12 +1178,14 @@ NotheingToddo:
                 ' The form is re-enabled whether the build succeeded or threw.
                 Me.Enabled = True
             End Try
-            ' An empty result keeps the grid and its nets as they were before the rebuild; only
-            ' oNetLists is replaced.
-            If oNetLists.Count = 0 Then
+            ' A failed or empty result keeps the grid, its nets and their builder as they were
+            ' before the rebuild.
+            If oNewNetLists.Count = 0 Then
                 MsgBox(resManager.GetString("NoNetToDispaySelectedSymbolsAreNotConnected"), MsgBoxStyle.OkOnly, MsgCaption)
                 Exit Sub
             End If
+            oCreateNets = oNewNets
+            oNetLists = oNewNetLists
             cmdClearDots.Enabled = True
             populateDataGridNet()
             ' Cleared so a later populateDataGridNet takes pressures from the nets themselves.
