@@ -131,6 +131,38 @@ Public Class SymbolDataTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' PREVIEWSYMBOL's jig: dragging a flipped preview of a symbol whose definition holds solenoid
+    ''' text leaves the definition, and so every reference to it, as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub SymbolPreviewLeavesTheDefinitionAsItWas()
+        Dim doc As Document = NewDrawing()
+        Dim texts As New List(Of ObjectId)
+        Dim defID As ObjectId
+        HyDrawXData.RegisterApp(doc.Database, "SOLENOID1ID")
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            Dim def As BlockTableRecord = AddDefinition(tr, doc.Database, "VALVE")
+            defID = def.ObjectId
+            texts.Add(AddEntity(tr, def, New DBText With {.TextString = "Y1", .Position = New Point3d(2, 0, 0), .Height = 2.5}).ObjectId)
+            texts.Add(AddEntity(tr, def, New DBText With {.TextString = "P", .Position = New Point3d(-2, 0, 0), .Height = 2.5}).ObjectId)
+            CType(tr.GetObject(texts(0), OpenMode.ForWrite), DBText).XData = New ResultBuffer(New TypedValue(1001, "SOLENOID1ID"), New TypedValue(1000, "Y1"))
+            tr.Commit()
+        End Using
+        Autodesk.AutoCAD.Internal.HostInput.Enqueue("Flip", "Horizontal", "10,10")
+        Dim preview As New SymbolPreview("VALVE", 1.0)
+        Assert.True(preview.DoGetPoint(defID))
+        Assert.True(CBool(preview.GetFlipHorrizontal))
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
+            For Each id As ObjectId In texts
+                Dim text As DBText = tr.GetObject(id, OpenMode.ForRead)
+                Assert.True(text.Visible)
+                Assert.False(text.IsMirroredInX)
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub EachEntityIsTakenForWhatItsDataMakesIt()
         Dim doc As Document = NewDrawing()

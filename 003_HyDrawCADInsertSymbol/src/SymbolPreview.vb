@@ -309,12 +309,15 @@ Public Class SymbolPreview
 
     ''' <summary>
     ''' Each frame builds a reference that is never added to the database, draws it and disposes
-    ''' it. The fixed order is: hide solenoid text, rotate, horizontal flip, vertical flip. It
-    ''' always returns True, and an exception simply skips the rest of that frame.
+    ''' it. The fixed order is: hide solenoid text, rotate, horizontal flip, vertical flip. The
+    ''' definition's text is changed inside one transaction that is aborted once the frame is
+    ''' drawn, so the drawing's definition is left as it was. It always returns True, and an
+    ''' exception simply skips the rest of that frame.
     ''' </summary>
     Protected Overrides Function WorldDraw(ByVal draw As WorldDraw) As Boolean
         'draw the entity at the specific locxation
         Dim BR As BlockReference = Nothing
+        Dim FrameTrans As Transaction = Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction()
         Try
 
             BR = New BlockReference(InsertPoint, blkTableObjID)
@@ -323,9 +326,8 @@ Public Class SymbolPreview
             ' centre of the unrotated preview.
             Dim PointMax As Point3d = BR.GeometryExtentsBestFit.MaxPoint
             Dim PointMin As Point3d = BR.GeometryExtentsBestFit.MinPoint
-            ' This edits the block definition itself through a committed transaction, so text
-            ' visibility changes in the drawing's definition on every frame, not only in this
-            ' temporary reference.
+            ' This edits the block definition itself; its transaction commits into FrameTrans,
+            ' so the change lasts only for this frame.
             RemoveSolenoidFromPreview(BR)
 
             If RotateLeft = True Or RotateRight = True Then
@@ -380,6 +382,8 @@ Public Class SymbolPreview
         Catch
         Finally
             If BR IsNot Nothing Then BR.Dispose()
+            FrameTrans.Abort()
+            FrameTrans.Dispose()
         End Try
 
         Return True
@@ -653,9 +657,9 @@ Public Class SymbolPreview
         Dim blockDef As BlockTableRecord
         Dim RotationCenter As Point3d
         Dim oTransform As Matrix3d
-        ' An open-close transaction is used without a document lock. Its changes go to the
-        ' definition when it commits.
-        Using trans As OpenCloseTransaction = doc.Database.TransactionManager.StartOpenCloseTransaction()
+        ' A transaction is used without a document lock. It commits into the preview frame's
+        ' transaction, which WorldDraw aborts after drawing.
+        Using trans As Transaction = doc.Database.TransactionManager.StartTransaction()
             blockDef = trans.GetObject(blkRef.BlockTableRecord, OpenMode.ForRead)
             Dim PointMax As Point3d = blkRef.GeometryExtentsBestFit.MaxPoint
             Dim PointMin As Point3d = blkRef.GeometryExtentsBestFit.MinPoint
