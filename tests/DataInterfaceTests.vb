@@ -145,6 +145,7 @@ Public Class DataInterfaceTests
             probe.Close()
             Using gen As New HyDrawGenData()
                 Assert.Equal("1450", gen.GetConvertedValue("100", gen.GetUnitIDByInternalName("bar"), gen.GetUnitIDByInternalName("psi")))
+                Assert.Equal("145", gen.GetConvertedValueToDBUnit("10", "bar", gen.GetCategoryIDByInternalName("Pressure")))
             End Using
             Using ports As New ExternalPortData()
                 Assert.Equal("SAE -4,SAE -6,SAE -8", PortSizes(ports.GetPortSizeData(True, "SAE straight thread", "3600", 0, UnitType.kImperial)))

@@ -477,8 +477,7 @@ Public Class HyDrawGenData
     ''' <summary>
     ''' Converts a value stored in the database unit of a category, which is the category's current
     ''' default unit, into the unit named by PropInternalName. When both IDs match, the text is
-    ''' returned as given, without parsing or rounding. GetDefaultUnitID(Integer) reads the local
-    ''' manager directly.
+    ''' returned as given, without parsing or rounding.
     ''' </summary>
     Public Function GetConvertedValueFromDBUnit(ByVal oValue As String, ByVal PropInternalName As String, ByVal UnitCategoryID As Integer) As String
         If Not oValue = "" Then
@@ -946,7 +945,7 @@ Public Class HyDrawGenData
 #Region "GetUnitsDetails"
 
     ''' <summary>
-    ''' Reads the local manager directly, so, like the other members below, it needs local mode.
+    ''' Reads the local manager directly, so, like the three members after it, it needs local mode.
     ''' </summary>
     Public Function GetUnitsDetails() As DataTable
         Return oHyDrawData.GetUnitDetails()
@@ -981,11 +980,17 @@ Public Class HyDrawGenData
 #End Region
 #Region " GetDefaultUnitID "
     ''' <summary>
-    ''' Expects exactly one category row. Its CurrentUnitType picks UnitIDImperial or UnitIDMetric.
-    ''' For zero or several rows, Return Nothing gives 0.
+    ''' Expects exactly one category row, taken from the service's categories in service mode. Its
+    ''' CurrentUnitType picks UnitIDImperial or UnitIDMetric. For zero or several rows, Return
+    ''' Nothing gives 0.
     ''' </summary>
     Public Function GetDefaultUnitID(ByVal categoryID As Integer) As Integer
-        Dim dtUnits As DataTable = oHyDrawData.GetUnitCategoryWithDefaultUnit(categoryID)
+        Dim dtUnits As DataTable
+        If MDataInterface.UseWCFService Then
+            dtUnits = New DataView(GetUnitsCategories(), "UnitCategoryID = " & categoryID, "", DataViewRowState.CurrentRows).ToTable()
+        Else
+            dtUnits = oHyDrawData.GetUnitCategoryWithDefaultUnit(categoryID)
+        End If
         If dtUnits.Rows.Count = 1 Then
             ' The stored column value is converted implicitly to EnumUnitType; any value other
             ' than Imperial selects the metric unit.
