@@ -30,10 +30,10 @@ Public Class ERPTests
         FetchFromERP.SetResourceManager(New VestLocalization.ResManager())
     End Sub
 
-    Private Sub UseSettings(ByVal erpPath As String, ByVal online As Boolean)
-        Dim file As String = Path.Combine(Folder, "UserSettings" & online & ".xml")
+    Private Sub UseSettings(ByVal erpPath As String, ByVal online As Boolean, Optional ByVal byModelCode As Boolean = True)
+        Dim file As String = Path.Combine(Folder, "UserSettings" & online & byModelCode & ".xml")
         IO.File.WriteAllText(file, "<HyDrawUserSettings><ERPPath>" & Security.SecurityElement.Escape(erpPath) & "</ERPPath><ERPIsOnline>" & online &
-                             "</ERPIsOnline><ERPSearchUsingModelCode>True</ERPSearchUsingModelCode></HyDrawUserSettings>")
+                             "</ERPIsOnline><ERPSearchUsingModelCode>" & byModelCode & "</ERPSearchUsingModelCode></HyDrawUserSettings>")
         Environment.SetEnvironmentVariable("HYDRAW_SETTINGS", file)
     End Sub
 
@@ -82,6 +82,30 @@ Public Class ERPTests
             Assert.Equal("Model Code", keyColumn)
             ' Shortened down to "X%" without a match: nothing to offer.
             Assert.Equal(0, window.GetLocalMatchingModelCodes("XV-99", keyColumn).Rows.Count)
+            window.Close()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Search by part number: the key column "Part No." is queried as the sheet's columns are named
+    ''' ("Part No#"), and a port accessory without a part number is passed over.
+    ''' </summary>
+    <Fact>
+    Public Sub PartNumberSearchUsesTheDottedKeyColumn()
+        UseSettings(Path.Combine(Folder, "Items.xlsx").Replace("/", "\"), False, False)
+        Dim system As New HyDSystem()
+        Dim comp As New Component()
+        comp.ModelData.AddProperty(New PropertySpec("PartNumber", "Part number", "4800-100"))
+        system.Components.Add(comp)
+        Dim port As New Port()
+        port.Accessories.Add(New Accessory With {.NameID = "SEAL"})
+        system.Ports.Add(port)
+        Using window As New FetchFromERP(system, True, True, False, False, False), answer As New NetListTests.MessageAnswer()
+            window.Show()
+            Assert.Equal(0, answer.Count)
+            Assert.Equal("Gear pump 20 cc", Grid(window).Rows(0).Cells("Description").Value)
+            Dim keyColumn As String = Nothing
+            Assert.Equal({"4800-100", "4800-125"}, window.GetLocalMatchingModelCodes("4800-1", keyColumn).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(keyColumn))).ToArray())
             window.Close()
         End Using
     End Sub

@@ -215,7 +215,7 @@ Public Class NetListTests
     End Sub
 
     ''' <summary>Closes each message box shown during the test, as the user pressing OK, and counts them.</summary>
-    Private NotInheritable Class MessageAnswer
+    Friend NotInheritable Class MessageAnswer
         Implements IDisposable
 
         Public Count As Integer

@@ -257,13 +257,15 @@ Public Class FetchFromERP
                 For Each port As HyDrawSystem.Port In mvarHyDrawSystem.Ports
                     If port.Accessories.Count > 0 Then
                         For Each oAcc As HyDrawSystem.Accessory In port.Accessories
-                            Dim ModelCodeNo As String = CStr(oAcc.ModelData.Item(SearchKeyPropName).Value)
-                            If ModelCodeNo.Trim <> String.Empty AndAlso Not colCodes.Contains(ModelCodeNo) Then
-                                Application.DoEvents() : Application.DoEvents()
-                                Dim rowIndex As Integer = dgvModelERPData.Rows.Add
-                                dgvModelERPData.Rows.Item(rowIndex).Cells(0).Value = ModelCodeNo
-                                dgvModelERPData.Rows.Item(rowIndex).Cells(0).Tag = ModelCodeNo
-                                colCodes.Add(ModelCodeNo, ModelCodeNo, , )
+                            If oAcc.ModelData.PropertyExists(SearchKeyPropName) Then
+                                Dim ModelCodeNo As String = CStr(oAcc.ModelData.Item(SearchKeyPropName).Value)
+                                If ModelCodeNo.Trim <> String.Empty AndAlso Not colCodes.Contains(ModelCodeNo) Then
+                                    Application.DoEvents() : Application.DoEvents()
+                                    Dim rowIndex As Integer = dgvModelERPData.Rows.Add
+                                    dgvModelERPData.Rows.Item(rowIndex).Cells(0).Value = ModelCodeNo
+                                    dgvModelERPData.Rows.Item(rowIndex).Cells(0).Tag = ModelCodeNo
+                                    colCodes.Add(ModelCodeNo, ModelCodeNo, , )
+                                End If
                             End If
                         Next
                     End If
@@ -485,7 +487,7 @@ Public Class FetchFromERP
                         strSearchkeyColumnHeading = strColumnValue
                         ' For example, ColumnName "Model No." with key ModelCode gives "[Model
                         ' No#] as ModelCode". strSearchkeyColumnHeading keeps "Model No#" for the
-                        ' WHERE clause.
+                        ' WHERE clause, where it is bracketed too.
                         strSearchkeyDataColumn = "[" + strColumnValue & "] as " & SearchKeyPropName
                     End If
                 Else
@@ -523,12 +525,12 @@ Public Class FetchFromERP
         End If
         Dim strQuery As String = Nothing
 
-        ' For example, with two keys: where Model No# IN ('A1','B2'). With one key: where Model
-        ' No# = 'A1'.
+        ' For example, with two keys: where [Model No#] IN ('A1','B2'). With one key: where
+        ' [Model No#] = 'A1'.
         If strModelCodes.Length > 1 Then
-            strQuery = "Select " & strFields & " from [" & PropList.DataSheetName & "$] where " & strSearchkeyColumnHeading & " IN (" & strSearchValues & ")"
+            strQuery = "Select " & strFields & " from [" & PropList.DataSheetName & "$] where [" & strSearchkeyColumnHeading & "] IN (" & strSearchValues & ")"
         ElseIf strModelCodes.Length = 1 Then
-            strQuery = "Select " & strFields & " from [" & PropList.DataSheetName & "$] where " & strSearchkeyColumnHeading & " = " & strSearchValues & ""
+            strQuery = "Select " & strFields & " from [" & PropList.DataSheetName & "$] where [" & strSearchkeyColumnHeading & "] = " & strSearchValues & ""
         End If
 
         ' strQuery stays Nothing only for an empty key array. Nothing is then returned without
@@ -1167,14 +1169,14 @@ Public Class FetchFromERP
             For otherframeColumn As Integer = 0 To PropList.ERPProperties.Count - 1
                 If oUtility.ERPSearchUsingModelCode Then
                     If PropList.ERPProperties(otherframeColumn).InternalName.ToUpper() = "MODELCODE" Then
-                        ' The raw configured header is returned, without the '#' substitution
-                        ' ReadExcel applies.
-                        ModelCodeORPartNumberColumn = PropList.ERPProperties(otherframeColumn).ColumnName
+                        ' The configured header is returned with the dot-to-'#' substitution
+                        ' ReadExcel applies, as the returned columns are named.
+                        ModelCodeORPartNumberColumn = PropList.ERPProperties(otherframeColumn).ColumnName.Replace(".", "#")
                         Exit For
                     End If
                 Else
                     If PropList.ERPProperties(otherframeColumn).InternalName.ToUpper() = "PARTNUMBER" Then
-                        ModelCodeORPartNumberColumn = PropList.ERPProperties(otherframeColumn).ColumnName
+                        ModelCodeORPartNumberColumn = PropList.ERPProperties(otherframeColumn).ColumnName.Replace(".", "#")
                         Exit For
                     End If
                 End If
@@ -1183,7 +1185,7 @@ Public Class FetchFromERP
             table = New DataTable("ModelProperties")
             ' Quotes in the pattern are doubled. For example, input AB*1 becomes AB%1% before it
             ' is quoted.
-            strQuery = "Select * from [" & PropList.DataSheetName & "$] where " & ModelCodeORPartNumberColumn & " like '" & Replace(strSearchValues, "'", "''") & "'"
+            strQuery = "Select * from [" & PropList.DataSheetName & "$] where [" & ModelCodeORPartNumberColumn & "] like '" & Replace(strSearchValues, "'", "''") & "'"
 
             If strQuery <> Nothing Then
                 table = GetERPInterfaceData().ReadExcel(strQuery)
@@ -1196,7 +1198,7 @@ Public Class FetchFromERP
                 For otherframeColumn As Integer = strModelCodeOrPartNo.Length To 1 Step -1
                     strSearchValues = strSearchValues.Remove(otherframeColumn - 1, 1)
                     If strSearchValues = "" Then Exit For
-                    strQuery = "Select * from [" & PropList.DataSheetName & "$] where " & ModelCodeORPartNumberColumn & " like '" & Replace(strSearchValues, "'", "''") & "%'"
+                    strQuery = "Select * from [" & PropList.DataSheetName & "$] where [" & ModelCodeORPartNumberColumn & "] like '" & Replace(strSearchValues, "'", "''") & "%'"
 
                     If strQuery <> Nothing Then
                         table = GetERPInterfaceData().ReadExcel(strQuery)
