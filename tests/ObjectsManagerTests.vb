@@ -195,6 +195,23 @@ Public Class ObjectsManagerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ReplacingASymbolHandleRewritesOnlyItsOwnPartsListKeys()
+        Dim manager As HyDrawObjectsManager = Nothing
+        Dim doc As Document = Start(manager)
+        Try
+            Dim pump As String = ComponentWithID(doc, "1").Symbol.ShapeID
+            Dim keys As String() = RowData(doc, "Handle").Keys.ToArray()
+            ' "4" is part of other handles (e.g. 45, 54) but the handle of no symbol.
+            HyDrawObjectsManager.UpdatePartListTableForReplace("4", "7")
+            Assert.Equal(keys, RowData(doc, "Handle").Keys.ToArray())
+            HyDrawObjectsManager.UpdatePartListTableForReplace(pump, "999")
+            Assert.Equal(keys.Select(Function(k) k.Replace("KEY" & pump & "_", "KEY999_")), RowData(doc, "Handle").Keys.ToArray())
+        Finally
+            manager.Terminate()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Mirrored copies get definitions of their own (the originals stay as they were) whose texts
     ''' are flagged against the mirroring, so they do not read backwards; the sub-system's copy,

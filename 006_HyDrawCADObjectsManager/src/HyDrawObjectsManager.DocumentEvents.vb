@@ -78,12 +78,13 @@ Partial Public Class HyDrawObjectsManager
                                     result = False
                                 End Try
                                 If result Then
-                                    ' The match is by substring, so a cell holding several handles
-                                    ' has just the old one swapped. For example, "2A1,2B7" with
-                                    ' old "2B7" and new "3C0" becomes "2A1,3C0".
-                                    If Handle.Contains(OldSymbolHandle) Then
+                                    ' The match is by whole key handle, so a row holding several
+                                    ' keys has just the old one swapped. For example,
+                                    ' "KEY673_COMP;KEY1673_SEAL" with old "673" and new "701"
+                                    ' becomes "KEY701_COMP;KEY1673_SEAL".
+                                    If Handle.Contains("KEY" & OldSymbolHandle & "_") Then
 
-                                        Dim replacedHandle As String = Handle.Replace(OldSymbolHandle, NewSymbolHandle)
+                                        Dim replacedHandle As String = Handle.Replace("KEY" & OldSymbolHandle & "_", "KEY" & NewSymbolHandle & "_")
 
                                         tbl.Rows(i).SetCustomData("Handle", replacedHandle)
                                     End If

@@ -438,7 +438,7 @@ Partial Public Class HyDrawObjectsManager : Implements IExtensionApplication
                         PublicFunctions.AddXdataToDisplayText(ActiveDWGDocument, acTrans, acText, oConn.Handle.Value.ToString)
 
                         'Update the Connection DisplayText Handle Xdata
-                        Dim oTextName As String = GetInternalNameofText(oConn)
+                        Dim oTextName As String = GetInternalNameofDBText(acText)
                         PublicFunctions.AddDisplayTextHandle(oConn, oTextName, handle)
                         acText.Dispose()
                     End If
