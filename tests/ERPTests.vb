@@ -88,7 +88,8 @@ Public Class ERPTests
 
     ''' <summary>
     ''' Search by part number: the key column "Part No." is queried as the sheet's columns are named
-    ''' ("Part No#"), and a port accessory without a part number is passed over.
+    ''' ("Part No#"), and a port accessory without a part number is passed over, in the list and in
+    ''' the update.
     ''' </summary>
     <Fact>
     Public Sub PartNumberSearchUsesTheDottedKeyColumn()
@@ -96,6 +97,7 @@ Public Class ERPTests
         Dim system As New HyDSystem()
         Dim comp As New Component()
         comp.ModelData.AddProperty(New PropertySpec("PartNumber", "Part number", "4800-100"))
+        comp.ModelData.AddProperty(New PropertySpec("Description", "Description", ""))
         system.Components.Add(comp)
         Dim port As New Port()
         port.Accessories.Add(New Accessory With {.NameID = "SEAL"})
@@ -106,7 +108,8 @@ Public Class ERPTests
             Assert.Equal("Gear pump 20 cc", Grid(window).Rows(0).Cells("Description").Value)
             Dim keyColumn As String = Nothing
             Assert.Equal({"4800-100", "4800-125"}, window.GetLocalMatchingModelCodes("4800-1", keyColumn).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(keyColumn))).ToArray())
-            window.Close()
+            CType(window.Controls.Find("ButtUpdateAll", True)(0), Button).PerformClick()
+            Assert.Equal("Gear pump 20 cc", comp.ModelData("Description").Value)
         End Using
     End Sub
 

@@ -813,16 +813,18 @@ Public Class FetchFromERP
                     For Each port As HyDrawSystem.Port In mvarHyDrawSystem.Ports
                         If port.Accessories.Count > 0 Then
                             For Each oAcc As HyDrawSystem.Accessory In port.Accessories
-                                Dim ModelCodeNo As String = CStr(oAcc.ModelData.Item(SearchKeyPropName).Value)
-                                If ModelCodeNo = strSearchKeyOld Then
-                                    oAcc.ModelData.Item(SearchKeyPropName).Value = strSearchKeyNew
-                                    For colIndex As Integer = 1 To dgvModelERPData.ColumnCount - 1
-                                        Dim columnName As String = dgvModelERPData.Columns.Item(colIndex).Name, _
-                                            columnValue As String = dgvModelERPData.Rows.Item(SelRowIndex).Cells(colIndex).Value
-                                        If oAcc.ModelData.PropertyExists(columnName) Then
-                                            oAcc.ModelData.Item(columnName).Value = columnValue
-                                        End If
-                                    Next
+                                If oAcc.ModelData.PropertyExists(SearchKeyPropName) Then
+                                    Dim ModelCodeNo As String = CStr(oAcc.ModelData.Item(SearchKeyPropName).Value)
+                                    If ModelCodeNo = strSearchKeyOld Then
+                                        oAcc.ModelData.Item(SearchKeyPropName).Value = strSearchKeyNew
+                                        For colIndex As Integer = 1 To dgvModelERPData.ColumnCount - 1
+                                            Dim columnName As String = dgvModelERPData.Columns.Item(colIndex).Name, _
+                                                columnValue As String = dgvModelERPData.Rows.Item(SelRowIndex).Cells(colIndex).Value
+                                            If oAcc.ModelData.PropertyExists(columnName) Then
+                                                oAcc.ModelData.Item(columnName).Value = columnValue
+                                            End If
+                                        Next
+                                    End If
                                 End If
                             Next
                         End If
