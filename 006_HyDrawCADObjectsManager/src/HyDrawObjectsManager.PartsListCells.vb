@@ -85,8 +85,8 @@ Partial Public Class HyDrawObjectsManager
                                             Continue For
                                         End If
                                         ' Any ItemChanged containing "SYS" takes the system-accessory
-                                        ' branch; every other change uses the case-sensitive
-                                        ' containment test against oSymbolHandle below.
+                                        ' branch; every other change needs a key of this row with
+                                        ' oSymbolHandle as its whole handle (KEY<handle>_) below.
                                         If ItemChanged.ToUpper.Contains("SYS") Then
                                             Dim Quantity As Integer = GetRowQuantity(mPartListTable, i)
                                             For j As Integer = 0 To mPartListTable.Columns.Count - 1
@@ -158,7 +158,7 @@ Partial Public Class HyDrawObjectsManager
                                                 CType(mPartListTable.Rows(i), CellRange).SetCustomData("IsChanged", "True") 'Needed to update DB Table
                                                 Exit For
                                             End If
-                                        ElseIf mSymbolHandle.Contains(oSymbolHandle) Then
+                                        ElseIf mSymbolHandle.Contains("KEY" & oSymbolHandle & "_") Then
                                             Dim Quantity As Integer
                                             For j As Integer = 0 To mPartListTable.Columns.Count - 1
                                                 Dim oColName As String
